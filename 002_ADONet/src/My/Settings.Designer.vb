@@ -82,6 +82,49 @@ Namespace My
                 Return CType(Me("sm11"),String)
             End Get
         End Property
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.SpecialSettingAttribute(Global.System.Configuration.SpecialSetting.ConnectionString),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("Data Source=srv-pos.example;Initial Catalog=MOSPOS;Persist Security Info=True;User ID="& _ 
+            "sa;Password=<password>")>  _
+        Public ReadOnly Property strConnPrivariaPos() As String
+            Get
+                Return CType(Me("strConnPrivariaPos"),String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.SpecialSettingAttribute(Global.System.Configuration.SpecialSetting.ConnectionString),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("Data Source=srv-hrdb.example;Initial Catalog=PRIVARIA_RADAR_M;Persist Security Info=True;User ID="& _ 
+            "flow;Password=<password>")>  _
+        Public ReadOnly Property strConnHR() As String
+            Get
+                Return CType(Me("strConnHR"),String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.SpecialSettingAttribute(Global.System.Configuration.SpecialSetting.ConnectionString),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("Data Source=srv-bohdb.example;Initial Catalog=privaria;Persist Security Info=True;User ID=privaria;Pa"& _ 
+            "ssword=<password>")>  _
+        Public ReadOnly Property strConnBoh() As String
+            Get
+                Return CType(Me("strConnBoh"),String)
+            End Get
+        End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.SpecialSettingAttribute(Global.System.Configuration.SpecialSetting.ConnectionString),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("Provider=SQLOLEDB.1;Data Source=IP;Persist Security Info=True;User ID=sa;Initial C"& _ 
+            "atalog=mospos")>  _
+        Public ReadOnly Property strConnStore() As String
+            Get
+                Return CType(Me("strConnStore"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 

@@ -1,0 +1,162 @@
+' Jobs 7, 8, 11, 12, 14, 17 and 18: scripts, settings, text and CSV files, string rotation and
+' the spreadsheet export and read through the Office stand-in.
+Public Class ScriptTests
+    Private ReadOnly sc As New getScript
+
+    Private Shared Function Values() As Hashtable
+        Dim ht As New Hashtable
+        ht("id") = "1"
+        Return ht
+    End Function
+
+    <Fact>
+    Public Sub FourScriptsWithAndWithoutWhere()
+        Assert.Equal("Select 1 AS [id] FROM t" & vbCrLf & " ;" & vbCrLf, sc.f_getSelectScript("t", Values()))
+        Assert.Equal("Select 1 AS [id] FROM t" & vbCrLf & " WHERE(id=1);" & vbCrLf, sc.f_getSelectScript("t", Values(), "id=1"))
+        Assert.Equal("INSERT INTO t(id) VALUES (1);", sc.f_getInsertScript("t", Values()))
+        Assert.Equal("UPDATE t SET id=1 ;", sc.f_getUpdateScript("t", Values()))
+        Assert.Equal("UPDATE t SET id=1 WHERE(x=2);", sc.f_getUpdateScript("t", Values(), "x=2"))
+        Assert.Equal("DELETE FROM t ;", sc.f_getDelScript("t"))
+        Assert.Equal("DELETE FROM t WHERE(x=2);", sc.f_getDelScript("t", "x=2"))
+    End Sub
+
+    <Fact>
+    Public Sub InsertScriptKeepsColumnsAndValuesInStep()
+        Dim ht As New Hashtable
+        For i As Integer = 1 To 20
+            ht("c" & i) = "'v" & i & "'"
+        Next
+        Dim script As String = sc.f_getInsertScript("t", ht)
+        Dim m As Match = Regex.Match(script, "^INSERT INTO t\((.*)\) VALUES \((.*)\);$")
+        Dim cols As String() = m.Groups(1).Value.Split(","c)
+        Dim vals As String() = m.Groups(2).Value.Split(","c)
+        For i As Integer = 0 To cols.Length - 1
+            Assert.Equal("'v" & cols(i).Substring(1) & "'", vals(i))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub NamedConnectionString()
+        Assert.StartsWith("Data Source=srv-hrdb.example;Initial Catalog=PRIVARIA_RADAR_M;", sc.getConnStr("strConnHR"))
+        Assert.ThrowsAny(Of Exception)(Function() sc.getConnStr("noSuchSetting"))
+    End Sub
+End Class
+
+Public Class TextFileTests
+    Private ReadOnly txt As New txtFileIO
+
+    Private Shared Function Table() As DataTable
+        Dim dt As New DataTable
+        dt.Columns.Add("品名,規格")
+        dt.Columns.Add("數量", GetType(Integer))
+        dt.Rows.Add("茶,大", 12)
+        dt.Rows.Add("咖啡", 3)
+        Return dt
+    End Function
+
+    <Fact>
+    Public Sub TextFileIsBig5AndLinksTheNameAfterTheLastBackslash()
+        Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), "sub\rep.txt")
+        Dim link As String = txt.outTxtFile(Table(), "報表", path, "說明")
+        Assert.Equal("<a href=""../Temp/rep.txt"" target=""_blank"">報表</a>", link)
+        Dim nl As String = Environment.NewLine
+        Assert.Equal(Encoding.GetEncoding("Big5").GetBytes("說明" & nl & "茶,大12" & nl & "咖啡3" & nl), File.ReadAllBytes(path))
+        Assert.Equal("", txt.outTxtFile(Table(), "報表", ""))
+    End Sub
+
+    <Fact>
+    Public Sub CsvTurnsCommasFullWidthAndMarksText()
+        Dim path As String = IO.Path.GetTempFileName()
+        Dim link As String = txt.outCsvFile(Table(), "報表", path, True)
+        Assert.Contains(IO.Path.GetFileName(path), link)
+        Dim lines As String() = File.ReadAllLines(path, Encoding.Default)
+        Assert.Equal({"品名，規格,數量,", "'茶，大,'12,", "'咖啡,'3,"}, lines)
+        txt.outCsvFile(Table(), "r", path, False, "head")
+        Assert.Equal({"head", "品名，規格,數量,", "茶，大,12,", "咖啡,3,"}, File.ReadAllLines(path, Encoding.Default))
+    End Sub
+
+    <Fact>
+    Public Sub RotateAndSwap()
+        Dim a As String() = {"A", "B", "C"}
+        txt.sub_逆時交換(a)
+        Assert.Equal({"B", "C", "A"}, a)
+        txt.sub_順時交換(a)
+        Assert.Equal({"A", "B", "C"}, a)
+        Dim one As String() = {"A"}
+        txt.sub_順時交換(one)
+        txt.sub_逆時交換(one)
+        Assert.Equal({"A"}, one)
+        Dim f As String = "f", s As String = "s"
+        txt.sub_swp_str(f, s)
+        Assert.Equal("sf", f & s)
+    End Sub
+End Class
+
+Public Class SpreadsheetTests
+    Private ReadOnly xl As New MsExcel
+
+    Private Shared Function Table(ByVal name As String) As DataTable
+        Dim dt As New DataTable(name)
+        dt.Columns.Add("品號")
+        dt.Columns.Add("價格", GetType(Double))
+        dt.Rows.Add("0012", 1.5)
+        dt.Rows.Add(DBNull.Value, 2)
+        Return dt
+    End Function
+
+    Private Shared ReadOnly ns As XNamespace = "urn:schemas-microsoft-com:office:spreadsheet"
+
+    Private Shared Function Sheet(ByVal path As String, ByVal name As String) As XElement
+        Return XDocument.Load(path).Root.Elements(ns + "Worksheet").Single(Function(w) CStr(w.Attribute(ns + "Name")) = name)
+    End Function
+
+    <Fact>
+    Public Sub ExportTable()
+        Dim path As String = IO.Path.GetTempFileName()
+        Dim msg As String = Nothing
+        Assert.True(New ExcelIO().outXlsFile(Table(""), path, 1, msg), msg)
+        Dim cells As XElement = Sheet(path, "Sheet1")
+        Assert.Equal({"品號", "價格", "0012", "1.5", "2"}, cells.Descendants(ns + "Data").Select(Function(d) d.Value))
+        Assert.Equal({"1", "2", "1", "2", "2"}, cells.Descendants(ns + "Cell").Select(Function(c) CStr(c.Attribute(ns + "Index"))))
+        Assert.False(New ExcelIO().outXlsFile(Table(""), "/no/such/dir/x.xml", 1, msg))
+        Assert.NotEmpty(msg)
+    End Sub
+
+    <Fact>
+    Public Sub ExportDataSetAsOneSheetEach()
+        Dim path As String = IO.Path.GetTempFileName()
+        Dim ds As New DataSet
+        ds.Tables.Add(Table("Orders"))
+        ds.Tables.Add(Table("Items"))
+        Dim msg As String = Nothing
+        Assert.True(New ExcelIO().outXlsFile(ds, path, 2, msg), msg)
+        Dim strSheet As String = Nothing
+        Assert.True(xl.getSheetName(path, strSheet, msg))
+        Assert.Equal("Sheet1", strSheet)
+        Assert.Equal({"Sheet1", "Sheet2", "Sheet3", "Orders", "Items"}, XDocument.Load(path).Root.Elements(ns + "Worksheet").Select(Function(w) CStr(w.Attribute(ns + "Name"))))
+        Dim items As XElement = Sheet(path, "Items")
+        Assert.Equal({"品號", "價格", "0012", "1.5", "2"}, items.Descendants(ns + "Data").Select(Function(d) d.Value))
+        Assert.Equal({"2", "3", "4"}, items.Descendants(ns + "Row").Select(Function(r) CStr(r.Attribute(ns + "Index"))))
+    End Sub
+
+    <Fact>
+    Public Sub ReadWorkbookStopsAtTheFirstGapAndReportsAMissingFile()
+        Dim path As String = IO.Path.GetTempFileName()
+        Dim cell = Function(c As Integer, v As String) New XElement(ns + "Cell", New XAttribute(ns + "Index", c), New XElement(ns + "Data", New XAttribute(ns + "Type", "String"), v))
+        Dim row = Function(r As Integer, cells As XElement()) New XElement(ns + "Row", New XAttribute(ns + "Index", r), cells)
+        Dim wb As New XElement(ns + "Workbook", New XElement(ns + "Worksheet", New XAttribute(ns + "Name", "Data"),
+            New XElement(ns + "Table", row(1, {cell(1, "a"), cell(2, "b"), cell(4, "d")}), row(2, {cell(1, "1"), cell(2, "2")}), row(4, {cell(1, "x")}))))
+        wb.Save(path)
+        Dim ds As DataSet = xl.openXlsFile(path)
+        Dim dt As DataTable = ds.Tables("Data")
+        Assert.Equal({"a", "b"}, dt.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
+        Assert.Equal(1, dt.Rows.Count)
+        Assert.Equal({"1", "2"}, dt.Rows(0).ItemArray)
+
+        Dim msg As String = Nothing
+        Assert.Equal(0, xl.openXlsFile(path & ".missing", msg).Tables.Count)
+        Assert.NotNull(msg)
+        Dim strSheet As String = Nothing
+        Assert.False(xl.getSheetName(path & ".missing", strSheet, msg))
+    End Sub
+End Class
