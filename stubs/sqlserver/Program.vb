@@ -130,7 +130,7 @@ Module Program
         If m.Success Then
             ' The procedure is kept in the SQLite file and run when an RPC names it.
             sql = "INSERT INTO __procedures(name, body) VALUES (@name, @body)"
-            Run(db, sql, New Dictionary(Of String, Object) From {{"@name", ProcName(m.Groups(1).Value)}, {"@body", m.Groups(3).Value}}, reply, False)
+            Run(db, sql, New Dictionary(Of String, Object) From {{"@name", ProcName(m.Groups(1).Value)}, {"@body", m.Groups(3).Value}}, reply, False, "CREATE")
         Else
             Run(db, sql, Nothing, reply, False)
         End If
@@ -231,9 +231,9 @@ Module Program
     ''' DONEPROC, an error with an ERROR token and a DONE that carries the error bit.
     ''' </summary>
     Private Sub Run(ByVal db As SqliteConnection, ByVal sql As String, ByVal values As Dictionary(Of String, Object), _
-                    ByVal reply As TdsWriter, ByVal blnProc As Boolean)
+                    ByVal reply As TdsWriter, ByVal blnProc As Boolean, Optional ByVal keyword As String = Nothing)
         Dim doneToken As Byte = If(blnProc, CByte(&HFF), CByte(&HFD))
-        Dim keyword As String = Regex.Match(sql, "^\s*(\w+)").Groups(1).Value.ToUpperInvariant()
+        If keyword Is Nothing Then keyword = Regex.Match(sql, "^\s*(\w+)").Groups(1).Value.ToUpperInvariant()
         Dim curCmd As Integer = Array.IndexOf({"SELECT", "", "INSERT", "DELETE", "UPDATE"}, keyword)
         Dim mark As Long = reply.Length
         Try
