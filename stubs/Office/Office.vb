@@ -332,7 +332,7 @@ Namespace Microsoft.Office.Interop.Excel
         End Sub
     End Class
 
-    Public Enum RangeKind
+    Friend Enum RangeKind
         Cells
         Rows
         Columns
