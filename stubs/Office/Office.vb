@@ -238,8 +238,11 @@ Namespace Microsoft.Office.Interop.Excel
             Return NewRange(r, c, r, c, RangeKind.Cells)
         End Function
 
+        ' A cell's key in Values: its row times KeyBase plus its column.
+        Private Const KeyBase As Long = 100000
+
         Friend Shared Function Key(ByVal r As Integer, ByVal c As Integer) As Long
-            Return CLng(r) * 100000 + c
+            Return r * KeyBase + c
         End Function
 
         Friend Function GetValue(ByVal r As Integer, ByVal c As Integer) As Object
@@ -284,8 +287,8 @@ Namespace Microsoft.Office.Interop.Excel
             keys.Sort()
             Dim lastRow As Integer = 0
             For Each k As Long In keys
-                Dim r As Integer = CInt(k \ 100000)
-                Dim c As Integer = CInt(k Mod 100000)
+                Dim r As Integer = CInt(k \ KeyBase)
+                Dim c As Integer = CInt(k Mod KeyBase)
                 If r <> lastRow Then
                     If lastRow <> 0 Then writer.WriteEndElement()
                     writer.WriteStartElement("Row", ns)
