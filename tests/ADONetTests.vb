@@ -110,6 +110,30 @@ Public Class SpreadsheetTests
         Return XDocument.Load(path).Root.Elements(ns + "Worksheet").Single(Function(w) CStr(w.Attribute(ns + "Name")) = name)
     End Function
 
+    Private Shared Function Cell(ByVal c As Integer, ByVal v As String) As XElement
+        Return New XElement(ns + "Cell", New XAttribute(ns + "Index", c), New XElement(ns + "Data", New XAttribute(ns + "Type", "String"), v))
+    End Function
+
+    Private Shared Function Row(ByVal r As Integer, ByVal ParamArray cells As XElement()) As XElement
+        Return New XElement(ns + "Row", New XAttribute(ns + "Index", r), cells)
+    End Function
+
+    Friend Shared Function WorkSheet(ByVal name As String, ByVal ParamArray rows As XElement()) As XElement
+        Return New XElement(ns + "Worksheet", New XAttribute(ns + "Name", name), New XElement(ns + "Table", rows))
+    End Function
+
+    ''' <summary>Saves the sheets as an Excel 2003 XML workbook in a new file and returns its path.</summary>
+    Friend Shared Function Workbook(ByVal ParamArray sheets As XElement()) As String
+        Dim path As String = IO.Path.GetTempFileName()
+        Call New XElement(ns + "Workbook", sheets).Save(path)
+        Return path
+    End Function
+
+    ''' <summary>Each cell of the sheet as row:column=text.</summary>
+    Private Shared Function Cells(ByVal sheet As XElement) As String()
+        Return sheet.Descendants(ns + "Cell").Select(Function(c) CStr(c.Parent.Attribute(ns + "Index")) & ":" & CStr(c.Attribute(ns + "Index")) & "=" & c.Value).ToArray()
+    End Function
+
     <Fact>
     Public Sub ExportTable()
         Dim path As String = IO.Path.GetTempFileName()
@@ -141,12 +165,7 @@ Public Class SpreadsheetTests
 
     <Fact>
     Public Sub ReadWorkbookStopsAtTheFirstGapAndReportsAMissingFile()
-        Dim path As String = IO.Path.GetTempFileName()
-        Dim cell = Function(c As Integer, v As String) New XElement(ns + "Cell", New XAttribute(ns + "Index", c), New XElement(ns + "Data", New XAttribute(ns + "Type", "String"), v))
-        Dim row = Function(r As Integer, cells As XElement()) New XElement(ns + "Row", New XAttribute(ns + "Index", r), cells)
-        Dim wb As New XElement(ns + "Workbook", New XElement(ns + "Worksheet", New XAttribute(ns + "Name", "Data"),
-            New XElement(ns + "Table", row(1, {cell(1, "a"), cell(2, "b"), cell(4, "d")}), row(2, {cell(1, "1"), cell(2, "2")}), row(4, {cell(1, "x")}))))
-        wb.Save(path)
+        Dim path As String = Workbook(WorkSheet("Data", Row(1, Cell(1, "a"), Cell(2, "b"), Cell(4, "d")), Row(2, Cell(1, "1"), Cell(2, "2")), Row(4, Cell(1, "x"))))
         Dim ds As DataSet = xl.openXlsFile(path)
         Dim dt As DataTable = ds.Tables("Data")
         Assert.Equal({"a", "b"}, dt.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
@@ -158,5 +177,47 @@ Public Class SpreadsheetTests
         Assert.NotNull(msg)
         Dim strSheet As String = Nothing
         Assert.False(xl.getSheetName(path & ".missing", strSheet, msg))
+    End Sub
+
+    ' Jobs 15, 20 and 21: MsExcel through Excel's stand-in, ending in the COM release stand-in.
+    <Fact>
+    Public Sub WorkbookExportThroughExcel()
+        Dim path As String = IO.Path.GetTempFileName()
+        Dim msg As String = ""
+        Assert.True(xl.outXlsFile(Table("Orders"), path, 2, msg), msg)
+        Assert.Equal("", msg)
+        Assert.Equal({"2:1=品號", "2:2=價格", "3:1=0012", "3:2=1.5", "4:2=2"}, Cells(Sheet(path, "Orders")))
+
+        Dim dt As New DataTable("Items")
+        dt.Columns.Add("品名")
+        dt.Columns.Add("規格")
+        dt.Rows.Add("茶", "大,小")
+        dt.Rows.Add("咖啡", DBNull.Value)
+        Assert.True(xl.outXlsFileOle2(dt, path, msg), msg)
+        Dim ds As DataSet = xl.openXlsFile(path)
+        Assert.Equal("Items", ds.Tables.Cast(Of DataTable).Single().TableName)
+        Assert.Equal({"茶", "大,小", "咖啡", ""}, ds.Tables(0).Rows.Cast(Of DataRow).SelectMany(Function(r) r.ItemArray))
+    End Sub
+
+    <Fact>
+    Public Sub TextNumbersBecomeNumbers()
+        Dim path As String = Workbook(WorkSheet("Sheet1", Row(1, Cell(1, "name"), Cell(2, "qty")), Row(2, Cell(1, "a"), Cell(2, "1,234")),
+                                                Row(3, Cell(1, "b"), Cell(2, "abc")), Row(4, Cell(1, "c")), Row(5, Cell(1, "d"), Cell(2, "3.5"))))
+        Dim msg As String = Nothing
+        Assert.True(xl.轉換Excel為可計算(path, msg), msg)
+        Dim book As XElement = XDocument.Load(path).Root
+        Assert.Equal({"Sheet1"}, book.Elements(ns + "Worksheet").Select(Function(w) CStr(w.Attribute(ns + "Name"))))
+        Assert.Equal({"1:1=name", "1:2=qty", "2:1=a", "2:2=1234", "3:1=b", "3:2=abc", "4:1=c", "4:2=0", "5:1=d", "5:2=3.5"}, Cells(book.Element(ns + "Worksheet")))
+        Assert.Equal({"String", "String", "String", "Number", "String", "String", "String", "Number", "String", "Number"},
+                     book.Descendants(ns + "Data").Select(Function(d) CStr(d.Attribute(ns + "Type"))))
+    End Sub
+
+    <Fact>
+    Public Sub BlockGoesToTheClipboard()
+        Dim path As String = Workbook(WorkSheet("Sheet1", Row(1, Cell(1, "a"), Cell(2, "b")), Row(2, Cell(1, "1"), Cell(2, "2")), Row(3, Cell(2, "x"))))
+        Dim msg As String = Nothing
+        xl.ExcelToHtml(path, msg)
+        Assert.Null(msg)
+        Assert.Equal("a" & vbTab & "b" & vbCrLf & "1" & vbTab & "2" & vbCrLf, Windows.Forms.Clipboard.GetText())
     End Sub
 End Class

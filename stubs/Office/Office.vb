@@ -1,7 +1,8 @@
 ' Stand-in for Microsoft Excel and Office Web Components 11, which are COM servers that cannot be
 ' had here. It keeps each sheet's cells in memory and saves a workbook as an Excel 2003 XML
 ' spreadsheet. Only the members that ADO_Net calls are here; formats, comments, filters, windows,
-' AutoFit and selection are kept or ignored, and formulas are stored, never evaluated.
+' AutoFit and selection are kept or ignored. A formula set through FormulaR1C1 is computed once for
+' each cell (IF, ISERR, VALUE and R1C1 references); one set through Value or Formula is kept as text.
 Imports System.IO
 Imports System.Xml
 Imports System.Windows.Forms
@@ -335,6 +336,69 @@ Namespace Microsoft.Office.Interop.Excel
         End Sub
     End Class
 
+    ''' <summary>
+    ''' Computes an R1C1 formula for one cell: IF, ISERR, VALUE and references such as RC, R[-1]C[2]
+    ''' and 'name'!RC, relative to that cell.
+    ''' </summary>
+    Friend NotInheritable Class Formula
+        Private Shared ReadOnly CallPattern As New Regex("\G\s*([A-Za-z]+)\(")
+        Private Shared ReadOnly RefPattern As New Regex("\G\s*(?:'((?:[^']|'')+)'!)?R(?:\[(-?\d+)\])?C(?:\[(-?\d+)\])?")
+        Private Shared ReadOnly Separator As New Regex("\G\s*([,)])")
+        ' An error value such as #VALUE!, which ISERR reports.
+        Private Shared ReadOnly ErrorValue As New Object
+
+        Private ReadOnly text As String
+        Private ReadOnly sheet As Worksheet
+        Private ReadOnly row, col As Integer
+        Private pos As Integer
+
+        Friend Sub New(ByVal strFormula As String, ByVal parent As Worksheet, ByVal r As Integer, ByVal c As Integer)
+            text = strFormula : sheet = parent : row = r : col = c
+        End Sub
+
+        Friend Function Result() As Object
+            Dim v As Object = Expression()
+            Return If(v Is ErrorValue, "#VALUE!", v)
+        End Function
+
+        Private Function Expression() As Object
+            Dim m As Match = CallPattern.Match(text, pos)
+            If m.Success Then
+                pos += m.Length
+                Dim args As New List(Of Object)
+                Dim sep As Match
+                Do
+                    args.Add(Expression())
+                    sep = Separator.Match(text, pos)
+                    If Not sep.Success Then Throw New ArgumentException("Bad formula " & text)
+                    pos += sep.Length
+                Loop Until sep.Groups(1).Value = ")"
+                Select Case m.Groups(1).Value.ToUpperInvariant()
+                    Case "IF" : Return If(CBool(args(0)), args(1), args(2))
+                    Case "ISERR" : Return args(0) Is ErrorValue
+                    Case "VALUE" : Return Number(args(0))
+                End Select
+                Throw New NotSupportedException("Function " & m.Groups(1).Value)
+            End If
+            m = RefPattern.Match(text, pos)
+            If Not m.Success Then Throw New ArgumentException("Bad formula " & text)
+            pos += m.Length
+            Dim target As Worksheet = If(m.Groups(1).Success, sheet.Book.Worksheets(m.Groups(1).Value.Replace("''", "'")), sheet)
+            Return target.GetValue(row + If(m.Groups(2).Success, CInt(m.Groups(2).Value), 0), _
+                                   col + If(m.Groups(3).Success, CInt(m.Groups(3).Value), 0))
+        End Function
+
+        ''' <summary>VALUE: a blank is 0, a number written as text (thousands separators allowed) that number, other text an error.</summary>
+        Private Shared Function Number(ByVal v As Object) As Object
+            If v Is ErrorValue Then Return v
+            If v Is Nothing Then Return 0.0
+            Dim d As Double
+            If Double.TryParse(Convert.ToString(v, Globalization.CultureInfo.InvariantCulture), Globalization.NumberStyles.Number, _
+                               Globalization.CultureInfo.InvariantCulture, d) Then Return d
+            Return ErrorValue
+        End Function
+    End Class
+
     Friend Enum RangeKind
         Cells
         Rows
@@ -400,12 +464,24 @@ Namespace Microsoft.Office.Interop.Excel
             End Set
         End Property
 
+        ''' <summary>
+        ''' Setting a formula gives each cell of the range the formula's value for that cell, computed
+        ''' once (there is no recalculation); anything else is set as Value is.
+        ''' </summary>
         Public Property FormulaR1C1() As Object
             Get
                 Return Value
             End Get
             Set(ByVal v As Object)
-                Value = v
+                If Not (TypeOf v Is String AndAlso CStr(v).StartsWith("=")) Then
+                    Value = v
+                    Return
+                End If
+                For r As Integer = Row To LastRow
+                    For c As Integer = Column To LastColumn
+                        Sheet.SetValue(r, c, New Formula(CStr(v).Substring(1), Sheet, r, c).Result())
+                    Next
+                Next
             End Set
         End Property
 
