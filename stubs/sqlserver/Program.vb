@@ -132,9 +132,24 @@ Module Program
             sql = "INSERT INTO __procedures(name, body) VALUES (@name, @body)"
             Run(db, sql, New Dictionary(Of String, Object) From {{"@name", ProcName(m.Groups(1).Value)}, {"@body", m.Groups(3).Value}}, reply, False, "CREATE")
         Else
-            Run(db, sql, Nothing, reply, False)
+            Run(db, Translate(sql), Nothing, reply, False)
         End If
     End Sub
+
+    ''' <summary>
+    ''' Turns the T-SQL that SQLite lacks into SQLite's: DROP TABLE when the table exists, the dbo
+    ''' schema, ON [PRIMARY], TRUNCATE TABLE, and statements that follow each other on new lines
+    ''' with no ; between them.
+    ''' </summary>
+    Private Function Translate(ByVal sql As String) As String
+        Const opts As RegexOptions = RegexOptions.IgnoreCase
+        sql = Regex.Replace(sql, "\bif\s+exists\s*\(\s*select\s+\*\s+from\s+dbo\.sysobjects\s+where\s+id\s*=\s*object_id\(N?'[^']*'\)\s+" & _
+                                 "and\s+OBJECTPROPERTY\(id,\s*N?'IsUserTable'\)\s*=\s*1\s*\)\s*DROP\s+TABLE\b", "DROP TABLE IF EXISTS", opts)
+        sql = Regex.Replace(sql, "\[dbo\]\.|\bdbo\.", "", opts)
+        sql = Regex.Replace(sql, "\)\s*ON\s+\[PRIMARY\]", ")", opts)
+        sql = Regex.Replace(sql, "\bTRUNCATE\s+TABLE\b", "DELETE FROM", opts)
+        Return Regex.Replace(sql, "(?<=[^;\s])(\s*\n\s*)(?=(?:DROP|CREATE|INSERT|TRUNCATE|DELETE|UPDATE)\b)", ";$1", opts)
+    End Function
 
     Private Function ProcName(ByVal name As String) As String
         name = name.Replace("[", "").Replace("]", "")

@@ -1,0 +1,128 @@
+' Jobs 5, 6, 16, 19 and 25: oleDbAccess and oracleAccess through their stand-ins (stubs/OleDb,
+' stubs/OracleClient), MsExcel's Jet reads and writes, and ShowWeb.SelectSQL's local table.
+Imports PosCom
+
+Public Class OleDbTests
+    Private ReadOnly table As String = "t" & Guid.NewGuid().ToString("N")
+
+    <Fact>
+    Public Sub SqlServerThroughSqlOleDb()
+        Dim db As New oleDbAccess
+        db.subOpenConn("Provider=SQLOLEDB;" & SqlAccessTests.ConnStr)
+        db.execSQLCmd("CREATE TABLE " & table & " (name NVARCHAR(20), qty INT)")
+        ' The ? inside quotes is text; the one outside takes the parameter.
+        db.execSQLCmd("INSERT INTO " & table & " VALUES ('a?', ?)", New Hashtable From {{"qty", 12}})
+        db.execSQLCmd("INSERT INTO " & table & " (name) VALUES ('b')")
+        Dim dt As New DataTable
+        dt.Columns.Add("name")
+        dt.Rows.Add("kept")
+        db.getDataTable(dt, "SELECT name FROM " & table & " ORDER BY qty")
+        Assert.Equal({"kept", "b", "a?"}, dt.Rows.Cast(Of DataRow).Select(Function(r) r(0)))
+        Assert.Equal({GetType(String), GetType(Integer)}, db.getDataTable("SELECT * FROM " & table).Columns.Cast(Of DataColumn).Select(Function(c) c.DataType))
+
+        Assert.True(db.getDataReader("SELECT qty FROM " & table & " WHERE name = 'a?'"))
+        Assert.True(db.dr.Read())
+        Assert.Equal(12, db.dr("qty"))
+        db.subCloseDataReader()
+        Assert.True(db.dr.IsClosed)
+        Assert.Equal(12, db.getScaler("SELECT qty FROM " & table & " WHERE name = 'a?'"))
+
+        Assert.True(db.getDataReader("SELECT name FROM " & table, True))
+        db.subCloseDataReader()
+        Assert.Equal(ConnectionState.Closed, db.conn.State)
+        Assert.False(db.getDataReader("SELECT name FROM " & table))
+        ' The other calls open the closed connection again.
+        Assert.Null(db.getScaler("SELECT qty FROM " & table & " WHERE name = 'none'"))
+        db.subCloseConn()
+        Assert.Equal(ConnectionState.Closed, db.conn.State)
+    End Sub
+End Class
+
+Public Class OracleTests
+    <Fact>
+    Public Sub QueryAndChange()
+        Dim db As New oracleAccess
+        db.subOpenConn("Data Source=" & Path.GetTempFileName() & ";User ID=scott;Password=tiger")
+        db.execSQLCmd("CREATE TABLE t (name VARCHAR2(20), qty NUMBER)")
+        db.execSQLCmd("INSERT INTO t VALUES ('茶', 12)")
+        db.execSQLCmd("INSERT INTO t VALUES ('咖啡', NULL)")
+        Dim dt As New DataTable
+        dt.Columns.Add("name")
+        dt.Rows.Add("kept")
+        db.getDataTable(dt, "SELECT name FROM t ORDER BY qty")
+        Assert.Equal({"kept", "咖啡", "茶"}, dt.Rows.Cast(Of DataRow).Select(Function(r) r(0)))
+        Assert.Equal(2, db.getDataTable("SELECT * FROM t").Rows.Count)
+
+        Assert.True(db.getDataReader("SELECT qty FROM t WHERE name = '茶'"))
+        Assert.True(db.dr.Read())
+        Assert.Equal(12, CInt(db.dr(0)))
+        db.subCloseDataReader()
+        Assert.Equal(12, CInt(db.getScaler("SELECT qty FROM t WHERE name = '茶'")))
+        Assert.False(db.getDataReader(" "))
+
+        ' Closing the reader closes the connection too; then no reader is made.
+        Assert.True(db.getDataReader("SELECT name FROM t", True))
+        db.subCloseDataReader()
+        Assert.True(db.dr.IsClosed)
+        Assert.False(db.getDataReader("SELECT name FROM t"))
+        db.subCloseConn()
+    End Sub
+End Class
+
+Public Class JetTests
+    Private ReadOnly xl As New MsExcel
+
+    <Fact>
+    Public Sub ReadEachSheetThroughJet()
+        Dim ns As XNamespace = "urn:schemas-microsoft-com:office:spreadsheet"
+        Dim cell = Function(v As String) New XElement(ns + "Cell", New XElement(ns + "Data", New XAttribute(ns + "Type", "String"), v))
+        Dim row = Function(cells As XElement()) New XElement(ns + "Row", cells)
+        Dim path As String = SpreadsheetTests.Workbook(
+            SpreadsheetTests.WorkSheet("Sheet1", row({cell("品名"), cell("數量")}), row({cell("茶"), cell("12")}), row({cell("咖啡"), cell("3")})),
+            SpreadsheetTests.WorkSheet("Data", row({cell("a")}), row({cell("x")})))
+        Dim msg As String = Nothing
+        Dim ds As DataSet = xl.openXlsFileOle(path, msg)
+        Assert.Null(msg)
+        Assert.Equal({"品名", "數量"}, ds.Tables("Sheet1").Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
+        Assert.Equal({"茶", "12", "咖啡", "3"}, ds.Tables("Sheet1").Rows.Cast(Of DataRow).SelectMany(Function(r) r.ItemArray))
+        Assert.Equal({"x"}, ds.Tables("Data").Rows.Cast(Of DataRow).SelectMany(Function(r) r.ItemArray))
+    End Sub
+
+    <Fact>
+    Public Sub WriteRowsThroughJet()
+        Dim dt As New DataTable("Items")
+        dt.Columns.Add("品名")
+        dt.Columns.Add("規格")
+        dt.Rows.Add("茶", "大""小""")
+        dt.Rows.Add("咖啡", DBNull.Value)
+        Dim path As String = IO.Path.GetTempFileName()
+        Dim msg As String = Nothing
+        Assert.True(xl.outXlsFileOle(dt, path, msg), msg)
+        Dim ds As DataSet = xl.openXlsFile(path)
+        Assert.Equal("Items", ds.Tables.Cast(Of DataTable).Single().TableName)
+        Assert.Equal({"茶", "大""小""", "咖啡", ""}, ds.Tables(0).Rows.Cast(Of DataRow).SelectMany(Function(r) r.ItemArray))
+    End Sub
+End Class
+
+Public Class SelectSqlTests
+    Private Shared ReadOnly url As String = If(Environment.GetEnvironmentVariable("POSWS_URL"), "http://127.0.0.1:18080/PosWs/")
+    Private ReadOnly web As New ShowWeb
+    Private ReadOnly table As String = "t" & Guid.NewGuid().ToString("N")
+
+    <Fact>
+    Public Sub CopyRowsIntoTheLocalTable()
+        web.RunSQL("CREATE TABLE " & table & " (name NVARCHAR(20), qty FLOAT, sold DATETIME)", url)
+        web.RunSQL("INSERT INTO " & table & " VALUES ('茶', 1.5, '2024-03-05 10:30:00'), ('O''Neil', NULL, NULL)", url)
+        Dim strConn As String = "Provider=SQLOLEDB;" & SqlAccessTests.ConnStr
+        Dim db As New sqlAccess
+        db.subOpenConn(SqlAccessTests.ConnStr)
+        For Each blnCT As Boolean In {True, False}
+            Assert.Equal("OK", web.SelectSQL("SELECT * FROM " & table, 20, blnCT, strConn, url))
+            ' SQLite keeps the date as the text that SelectSQL wrote.
+            Dim dt As DataTable = db.getDataTable("SELECT name, qty, CAST(sold AS TEXT) FROM getTable ORDER BY name")
+            Assert.Equal({"O'Neil", DBNull.Value, DBNull.Value, "茶", 1.5, "2024/03/05"}, dt.Rows.Cast(Of DataRow).SelectMany(Function(r) r.ItemArray))
+        Next
+        Assert.Equal({"varchar](20", "float", "DateTime"}, db.getDataTable("SELECT type FROM pragma_table_info('getTable')").Rows.Cast(Of DataRow).Select(Function(r) r(0)))
+        Assert.Contains("no_such_table", web.SelectSQL("SELECT * FROM no_such_table", strConn:=strConn, strWs:=url))
+    End Sub
+End Class
