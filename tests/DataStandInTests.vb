@@ -46,18 +46,7 @@ Public Class OracleTests
         db.execSQLCmd("CREATE TABLE t (name VARCHAR2(20), qty NUMBER)")
         db.execSQLCmd("INSERT INTO t VALUES ('茶', 12)")
         db.execSQLCmd("INSERT INTO t VALUES ('咖啡', NULL)")
-        Dim dt As New DataTable
-        dt.Columns.Add("name")
-        dt.Rows.Add("kept")
-        db.getDataTable(dt, "SELECT name FROM t ORDER BY qty")
-        Assert.Equal({"kept", "咖啡", "茶"}, dt.Rows.Cast(Of DataRow).Select(Function(r) r(0)))
-        Assert.Equal(2, db.getDataTable("SELECT * FROM t").Rows.Count)
-
-        Assert.True(db.getDataReader("SELECT qty FROM t WHERE name = '茶'"))
-        Assert.True(db.dr.Read())
-        Assert.Equal(12, CInt(db.dr(0)))
-        db.subCloseDataReader()
-        Assert.Equal(12, CInt(db.getScaler("SELECT qty FROM t WHERE name = '茶'")))
+        OdbcTests.ReadTable(db)
         Assert.False(db.getDataReader(" "))
 
         ' Closing the reader closes the connection too; then no reader is made.

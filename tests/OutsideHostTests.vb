@@ -7,17 +7,8 @@ Public Class OdbcTests
         db.subOpenConn("Driver=SQLite3;Database=" & Path.GetTempFileName())
         Assert.True(db.execSQLCmd("CREATE TABLE t (name TEXT, qty INTEGER)"))
         Assert.True(db.execSQLCmd("INSERT INTO t VALUES ('茶', 12), ('咖啡', NULL)"))
+        ReadTable(db)
         Dim dt As New DataTable
-        dt.Columns.Add("name")
-        dt.Rows.Add("kept")
-        db.getDataTable(dt, "SELECT name FROM t ORDER BY qty")
-        Assert.Equal({"kept", "咖啡", "茶"}, dt.Rows.Cast(Of DataRow).Select(Function(r) r(0)))
-        Assert.Equal(2, db.getDataTable("SELECT * FROM t").Rows.Count)
-        Assert.True(db.getDataReader("SELECT qty FROM t WHERE name = '茶'"))
-        Assert.True(db.dr.Read())
-        Assert.Equal(12, CInt(db.dr(0)))
-        db.subCloseDataReader()
-        Assert.Equal(12, CInt(db.getScaler("SELECT qty FROM t WHERE name = '茶'")))
 
         ' A blank statement gives False or Nothing, and so does a closed connection.
         Assert.False(db.execSQLCmd(" "))
@@ -33,6 +24,21 @@ Public Class OdbcTests
         db.getDataTable(dt, "SELECT * FROM t")
         Assert.Null(dt)
         db.subCloseDataReader()
+    End Sub
+
+    ''' <summary>Reads table t, which holds 茶 12 and 咖啡 NULL, through an open data-access object.</summary>
+    Friend Shared Sub ReadTable(ByVal db As Object)
+        Dim dt As New DataTable
+        dt.Columns.Add("name")
+        dt.Rows.Add("kept")
+        db.getDataTable(dt, "SELECT name FROM t ORDER BY qty")
+        Assert.Equal({"kept", "咖啡", "茶"}, dt.Rows.Cast(Of DataRow).Select(Function(r) r(0)))
+        Assert.Equal(2, db.getDataTable("SELECT * FROM t").Rows.Count)
+        Assert.True(db.getDataReader("SELECT qty FROM t WHERE name = '茶'"))
+        Assert.True(db.dr.Read())
+        Assert.Equal(12, CInt(db.dr(0)))
+        db.subCloseDataReader()
+        Assert.Equal(12, CInt(db.getScaler("SELECT qty FROM t WHERE name = '茶'")))
     End Sub
 End Class
 
