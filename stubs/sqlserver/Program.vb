@@ -148,7 +148,7 @@ Module Program
         sql = Regex.Replace(sql, "\[dbo\]\.|\bdbo\.", "", opts)
         sql = Regex.Replace(sql, "\)\s*ON\s+\[PRIMARY\]", ")", opts)
         sql = Regex.Replace(sql, "\bTRUNCATE\s+TABLE\b", "DELETE FROM", opts)
-        Return Regex.Replace(sql, "(?<=[^;\s])(\s*\n\s*)(?=(?:DROP|CREATE|INSERT|TRUNCATE|DELETE|UPDATE)\b)", ";$1", opts)
+        Return Regex.Replace(sql, "(?<=[^;\s])(\s*\n\s*)(?=(?:DROP|CREATE|INSERT|DELETE|UPDATE)\b)", ";$1", opts)
     End Function
 
     Private Function ProcName(ByVal name As String) As String
