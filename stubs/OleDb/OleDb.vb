@@ -85,17 +85,23 @@ Namespace Global.System.Data.OleDb
             Return CType(sheet.Cells(r, c), Excel.Range)
         End Function
 
-        ''' <summary>The sheet that the statement names as [name$], and its column names.</summary>
-        Private Function Sheet(ByVal strCmd As String, ByVal pattern As String, ByRef m As Text.RegularExpressions.Match, _
-                               ByRef columns As List(Of String)) As Excel.Worksheet
-            m = Text.RegularExpressions.Regex.Match(strCmd, "^\s*" & pattern & "\s*;?\s*$", Text.RegularExpressions.RegexOptions.IgnoreCase Or Text.RegularExpressions.RegexOptions.Singleline)
+        ''' <summary>Matches the statement against the pattern, whose first group names the sheet as in [name$].</summary>
+        Private Function Parse(ByVal strCmd As String, ByVal pattern As String) As Text.RegularExpressions.Match
+            Dim m As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(strCmd, "^\s*" & pattern & "\s*;?\s*$", _
+                Text.RegularExpressions.RegexOptions.IgnoreCase Or Text.RegularExpressions.RegexOptions.Singleline)
             If Not m.Success Then Throw New NotSupportedException("Jet stand-in: " & strCmd)
-            Dim found As Excel.Worksheet = book.Worksheets(m.Groups(1).Value)
-            columns = New List(Of String)
-            Do While Cell(found, 1, columns.Count + 1).Text <> ""
-                columns.Add(Cell(found, 1, columns.Count + 1).Text)
+            Return m
+        End Function
+
+        ''' <summary>The column names: the sheet's first row, up to its first empty cell.</summary>
+        Private Function Header(ByVal target As Excel.Worksheet) As List(Of String)
+            Dim columns As New List(Of String)
+            Dim name As String = Cell(target, 1, 1).Text
+            Do While name <> ""
+                columns.Add(name)
+                name = Cell(target, 1, columns.Count + 1).Text
             Loop
-            Return found
+            Return columns
         End Function
 
         Private Function IsEmptyRow(ByVal target As Excel.Worksheet, ByVal r As Integer, ByVal intCols As Integer) As Boolean
@@ -106,9 +112,8 @@ Namespace Global.System.Data.OleDb
         End Function
 
         Public Function Reader(ByVal strCmd As String, ByVal type As CommandType, ByVal values As IList, ByVal behavior As CommandBehavior) As Common.DbDataReader Implements StandIn.ILink.Reader
-            Dim m As Text.RegularExpressions.Match = Nothing
-            Dim columns As List(Of String) = Nothing
-            Dim target As Excel.Worksheet = Sheet(strCmd, "SELECT\s+\*\s+FROM\s+\[(.+)\$\]", m, columns)
+            Dim target As Excel.Worksheet = book.Worksheets(Parse(strCmd, "SELECT\s+\*\s+FROM\s+\[(.+)\$\]").Groups(1).Value)
+            Dim columns As List(Of String) = Header(target)
             Dim dt As New DataTable(target.Name)
             For Each name As String In columns
                 dt.Columns.Add(name)
@@ -117,7 +122,8 @@ Namespace Global.System.Data.OleDb
             Do Until IsEmptyRow(target, r, columns.Count)
                 Dim row As DataRow = dt.Rows.Add()
                 For c As Integer = 1 To columns.Count
-                    If Cell(target, r, c).Text <> "" Then row(c - 1) = Cell(target, r, c).Text
+                    Dim strText As String = Cell(target, r, c).Text
+                    If strText <> "" Then row(c - 1) = strText
                 Next
                 r += 1
             Loop
@@ -125,9 +131,9 @@ Namespace Global.System.Data.OleDb
         End Function
 
         Public Function NonQuery(ByVal strCmd As String, ByVal type As CommandType, ByVal values As IList) As Integer Implements StandIn.ILink.NonQuery
-            Dim m As Text.RegularExpressions.Match = Nothing
-            Dim columns As List(Of String) = Nothing
-            Dim target As Excel.Worksheet = Sheet(strCmd, "INSERT\s+INTO\s+\[(.+)\$\]\s*\((.*?)\)\s*VALUES\s*\((.*)\)", m, columns)
+            Dim m As Text.RegularExpressions.Match = Parse(strCmd, "INSERT\s+INTO\s+\[(.+)\$\]\s*\((.*?)\)\s*VALUES\s*\((.*)\)")
+            Dim target As Excel.Worksheet = book.Worksheets(m.Groups(1).Value)
+            Dim columns As List(Of String) = Header(target)
             Dim names As String() = m.Groups(2).Value.Split(","c)
             Dim texts As Text.RegularExpressions.MatchCollection = Text.RegularExpressions.Regex.Matches(m.Groups(3).Value, """((?:[^""]|"""")*)""")
             If names.Length <> texts.Count Then Throw New ArgumentException("Jet stand-in: the columns and values differ in number: " & strCmd)
