@@ -118,12 +118,12 @@ Public Class SpreadsheetTests
         Return New XElement(ns + "Row", New XAttribute(ns + "Index", r), cells)
     End Function
 
-    Friend Shared Function WorkSheet(ByVal name As String, ByVal ParamArray rows As XElement()) As XElement
+    Private Shared Function WorkSheet(ByVal name As String, ByVal ParamArray rows As XElement()) As XElement
         Return New XElement(ns + "Worksheet", New XAttribute(ns + "Name", name), New XElement(ns + "Table", rows))
     End Function
 
     ''' <summary>Saves the sheets as an Excel 2003 XML workbook in a new file and returns its path.</summary>
-    Friend Shared Function Workbook(ByVal ParamArray sheets As XElement()) As String
+    Private Shared Function Workbook(ByVal ParamArray sheets As XElement()) As String
         Dim path As String = IO.Path.GetTempFileName()
         Call New XElement(ns + "Workbook", sheets).Save(path)
         Return path
@@ -219,5 +219,33 @@ Public Class SpreadsheetTests
         xl.ExcelToHtml(path, msg)
         Assert.Null(msg)
         Assert.Equal("a" & vbTab & "b" & vbCrLf & "1" & vbTab & "2" & vbCrLf, Windows.Forms.Clipboard.GetText())
+    End Sub
+
+    ' Jobs 16 and 19: MsExcel's Jet reads and writes through the OLE DB stand-in.
+    <Fact>
+    Public Sub ReadEachSheetThroughJet()
+        Dim path As String = Workbook(WorkSheet("Sheet1", Row(1, Cell(1, "品名"), Cell(2, "數量")), Row(2, Cell(1, "茶"), Cell(2, "12")), Row(3, Cell(1, "咖啡"), Cell(2, "3"))),
+                                      WorkSheet("Data", Row(1, Cell(1, "a")), Row(2, Cell(1, "x"))))
+        Dim msg As String = Nothing
+        Dim ds As DataSet = xl.openXlsFileOle(path, msg)
+        Assert.Null(msg)
+        Assert.Equal({"品名", "數量"}, ds.Tables("Sheet1").Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
+        Assert.Equal({"茶", "12", "咖啡", "3"}, ds.Tables("Sheet1").Rows.Cast(Of DataRow).SelectMany(Function(r) r.ItemArray))
+        Assert.Equal({"x"}, ds.Tables("Data").Rows.Cast(Of DataRow).SelectMany(Function(r) r.ItemArray))
+    End Sub
+
+    <Fact>
+    Public Sub WriteRowsThroughJet()
+        Dim dt As New DataTable("Items")
+        dt.Columns.Add("品名")
+        dt.Columns.Add("規格")
+        dt.Rows.Add("茶", "大""小""")
+        dt.Rows.Add("咖啡", DBNull.Value)
+        Dim path As String = IO.Path.GetTempFileName()
+        Dim msg As String = Nothing
+        Assert.True(xl.outXlsFileOle(dt, path, msg), msg)
+        Dim ds As DataSet = xl.openXlsFile(path)
+        Assert.Equal("Items", ds.Tables.Cast(Of DataTable).Single().TableName)
+        Assert.Equal({"茶", "大""小""", "咖啡", ""}, ds.Tables(0).Rows.Cast(Of DataRow).SelectMany(Function(r) r.ItemArray))
     End Sub
 End Class

@@ -1,5 +1,5 @@
-' Jobs 5, 6, 16, 19 and 25: oleDbAccess and oracleAccess through their stand-ins (stubs/OleDb,
-' stubs/OracleClient), MsExcel's Jet reads and writes, and ShowWeb.SelectSQL's local table.
+' Jobs 5, 6 and 25: oleDbAccess and oracleAccess through their stand-ins (stubs/OleDb,
+' stubs/OracleClient), and ShowWeb.SelectSQL's local table.
 Imports PosCom
 
 Public Class OleDbTests
@@ -55,41 +55,6 @@ Public Class OracleTests
         Assert.True(db.dr.IsClosed)
         Assert.False(db.getDataReader("SELECT name FROM t"))
         db.subCloseConn()
-    End Sub
-End Class
-
-Public Class JetTests
-    Private ReadOnly xl As New MsExcel
-
-    <Fact>
-    Public Sub ReadEachSheetThroughJet()
-        Dim ns As XNamespace = "urn:schemas-microsoft-com:office:spreadsheet"
-        Dim cell = Function(v As String) New XElement(ns + "Cell", New XElement(ns + "Data", New XAttribute(ns + "Type", "String"), v))
-        Dim row = Function(cells As XElement()) New XElement(ns + "Row", cells)
-        Dim path As String = SpreadsheetTests.Workbook(
-            SpreadsheetTests.WorkSheet("Sheet1", row({cell("品名"), cell("數量")}), row({cell("茶"), cell("12")}), row({cell("咖啡"), cell("3")})),
-            SpreadsheetTests.WorkSheet("Data", row({cell("a")}), row({cell("x")})))
-        Dim msg As String = Nothing
-        Dim ds As DataSet = xl.openXlsFileOle(path, msg)
-        Assert.Null(msg)
-        Assert.Equal({"品名", "數量"}, ds.Tables("Sheet1").Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
-        Assert.Equal({"茶", "12", "咖啡", "3"}, ds.Tables("Sheet1").Rows.Cast(Of DataRow).SelectMany(Function(r) r.ItemArray))
-        Assert.Equal({"x"}, ds.Tables("Data").Rows.Cast(Of DataRow).SelectMany(Function(r) r.ItemArray))
-    End Sub
-
-    <Fact>
-    Public Sub WriteRowsThroughJet()
-        Dim dt As New DataTable("Items")
-        dt.Columns.Add("品名")
-        dt.Columns.Add("規格")
-        dt.Rows.Add("茶", "大""小""")
-        dt.Rows.Add("咖啡", DBNull.Value)
-        Dim path As String = IO.Path.GetTempFileName()
-        Dim msg As String = Nothing
-        Assert.True(xl.outXlsFileOle(dt, path, msg), msg)
-        Dim ds As DataSet = xl.openXlsFile(path)
-        Assert.Equal("Items", ds.Tables.Cast(Of DataTable).Single().TableName)
-        Assert.Equal({"茶", "大""小""", "咖啡", ""}, ds.Tables(0).Rows.Cast(Of DataRow).SelectMany(Function(r) r.ItemArray))
     End Sub
 End Class
 
