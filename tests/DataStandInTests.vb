@@ -72,11 +72,11 @@ Public Class SelectSqlTests
         db.subOpenConn(SqlAccessTests.ConnStr)
         For Each blnCT As Boolean In {True, False}
             Assert.Equal("OK", web.SelectSQL("SELECT * FROM " & table, 20, blnCT, strConn, url))
-            ' SQLite keeps the date as the text that SelectSQL wrote.
-            Dim dt As DataTable = db.getDataTable("SELECT name, qty, CAST(sold AS TEXT) FROM getTable ORDER BY name")
-            Assert.Equal({"O'Neil", DBNull.Value, DBNull.Value, "茶", 1.5, "2024/03/05"}, dt.Rows.Cast(Of DataRow).SelectMany(Function(r) r.ItemArray))
+            ' SelectSQL writes the date as '2024/03/05'; it reads back as that date.
+            Dim dt As DataTable = db.getDataTable("SELECT name, qty, sold FROM getTable ORDER BY name")
+            Assert.Equal({"O'Neil", DBNull.Value, DBNull.Value, "茶", 1.5, New DateTime(2024, 3, 5)}, dt.Rows.Cast(Of DataRow).SelectMany(Function(r) r.ItemArray))
+            Assert.Equal({GetType(String), GetType(Double), GetType(DateTime)}, dt.Columns.Cast(Of DataColumn).Select(Function(c) c.DataType))
         Next
-        Assert.Equal({"varchar](20", "float", "DateTime"}, db.getDataTable("SELECT type FROM pragma_table_info('getTable')").Rows.Cast(Of DataRow).Select(Function(r) r(0)))
         Assert.Contains("no_such_table", web.SelectSQL("SELECT * FROM no_such_table", strConn:=strConn, strWs:=url))
     End Sub
 End Class

@@ -278,7 +278,7 @@ Module Program
             Else
                 reply.Done(&HFD, 0, 0, 0)
             End If
-        Catch ex As Exception When TypeOf ex Is SqliteException OrElse TypeOf ex Is FormatException
+        Catch ex As Exception When TypeOf ex Is SqliteException OrElse TypeOf ex Is FormatException OrElse TypeOf ex Is InvalidCastException
             reply.Truncate(mark)
             reply.ErrorToken(ex.Message)
             reply.Done(If(blnProc, CByte(&HFE), CByte(&HFD)), 2, 0, 0)
@@ -290,7 +290,14 @@ Module Program
         Dim rows As New List(Of Object())
         Do While reader.Read()
             Dim row(reader.FieldCount - 1) As Object
-            reader.GetValues(row)
+            For i As Integer = 0 To row.Length - 1
+                If reader.GetFieldType(i) Is GetType(DateTime) AndAlso Not reader.IsDBNull(i) Then
+                    ' SQLite keeps a date as the text it was given ('2024/03/05'): read it as SQL Server reads a date literal.
+                    row(i) = DateTime.Parse(reader.GetString(i), Globalization.CultureInfo.InvariantCulture)
+                Else
+                    row(i) = reader.GetValue(i)
+                End If
+            Next
             rows.Add(row)
         Loop
         Dim types(reader.FieldCount - 1) As Type
