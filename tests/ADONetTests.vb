@@ -51,6 +51,7 @@ Public Class TextFileTests
         dt.Columns.Add("數量", GetType(Integer))
         dt.Rows.Add("茶,大", 12)
         dt.Rows.Add("咖啡", 3)
+        dt.Rows.Add("水", DBNull.Value)
         Return dt
     End Function
 
@@ -60,7 +61,7 @@ Public Class TextFileTests
         Dim link As String = txt.outTxtFile(Table(), "報表", path, "說明")
         Assert.Equal("<a href=""../Temp/rep.txt"" target=""_blank"">報表</a>", link)
         Dim nl As String = Environment.NewLine
-        Assert.Equal(Encoding.GetEncoding("Big5").GetBytes("說明" & nl & "茶,大12" & nl & "咖啡3" & nl), File.ReadAllBytes(path))
+        Assert.Equal(Encoding.GetEncoding("Big5").GetBytes("說明" & nl & "茶,大12" & nl & "咖啡3" & nl & "水" & nl), File.ReadAllBytes(path))
         Assert.Equal("", txt.outTxtFile(Table(), "報表", ""))
     End Sub
 
@@ -70,9 +71,9 @@ Public Class TextFileTests
         Dim link As String = txt.outCsvFile(Table(), "報表", path, True)
         Assert.Contains(IO.Path.GetFileName(path), link)
         Dim lines As String() = File.ReadAllLines(path, Encoding.Default)
-        Assert.Equal({"品名，規格,數量,", "'茶，大,'12,", "'咖啡,'3,"}, lines)
+        Assert.Equal({"品名，規格,數量,", "'茶，大,'12,", "'咖啡,'3,", "'水,',"}, lines)
         txt.outCsvFile(Table(), "r", path, False, "head")
-        Assert.Equal({"head", "品名，規格,數量,", "茶，大,12,", "咖啡,3,"}, File.ReadAllLines(path, Encoding.Default))
+        Assert.Equal({"head", "品名，規格,數量,", "茶，大,12,", "咖啡,3,", "水,,"}, File.ReadAllLines(path, Encoding.Default))
     End Sub
 
     <Fact>
@@ -165,12 +166,18 @@ Public Class SpreadsheetTests
 
     <Fact>
     Public Sub ReadWorkbookStopsAtTheFirstGapAndReportsAMissingFile()
-        Dim path As String = Workbook(WorkSheet("Data", Row(1, Cell(1, "a"), Cell(2, "b"), Cell(4, "d")), Row(2, Cell(1, "1"), Cell(2, "2")), Row(4, Cell(1, "x"))))
+        Dim path As String = Workbook(WorkSheet("Data", Row(1, Cell(1, "a"), Cell(2, "b"), Cell(4, "d")), Row(2, Cell(1, "1"), Cell(2, "2")), Row(4, Cell(1, "x"))),
+                                      WorkSheet("Head", Row(1, Cell(1, "h1"), Cell(2, "h2"))), WorkSheet("One", Row(1, Cell(1, "a")), Row(2, Cell(1, "1"))))
         Dim ds As DataSet = xl.openXlsFile(path)
         Dim dt As DataTable = ds.Tables("Data")
         Assert.Equal({"a", "b"}, dt.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
         Assert.Equal(1, dt.Rows.Count)
         Assert.Equal({"1", "2"}, dt.Rows(0).ItemArray)
+        ' A header alone, or a single column, ends where its block ends, not at the sheet's edge.
+        Assert.Equal({"h1", "h2"}, ds.Tables("Head").Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
+        Assert.Equal(0, ds.Tables("Head").Rows.Count)
+        Assert.Equal({"a"}, ds.Tables("One").Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
+        Assert.Equal({"1"}, ds.Tables("One").Rows.Cast(Of DataRow).SelectMany(Function(r) r.ItemArray))
 
         Dim msg As String = Nothing
         Assert.Equal(0, xl.openXlsFile(path & ".missing", msg).Tables.Count)
@@ -193,10 +200,11 @@ Public Class SpreadsheetTests
         dt.Columns.Add("規格")
         dt.Rows.Add("茶", "大,小")
         dt.Rows.Add("咖啡", DBNull.Value)
+        dt.Rows.Add("水" & vbTab & "冰", "一行" & vbLf & """二行""")
         Assert.True(xl.outXlsFileOle2(dt, path, msg), msg)
         Dim ds As DataSet = xl.openXlsFile(path)
         Assert.Equal("Items", ds.Tables.Cast(Of DataTable).Single().TableName)
-        Assert.Equal({"茶", "大,小", "咖啡", ""}, ds.Tables(0).Rows.Cast(Of DataRow).SelectMany(Function(r) r.ItemArray))
+        Assert.Equal({"茶", "大,小", "咖啡", "", "水" & vbTab & "冰", "一行" & vbLf & """二行"""}, ds.Tables(0).Rows.Cast(Of DataRow).SelectMany(Function(r) r.ItemArray))
     End Sub
 
     <Fact>
@@ -210,6 +218,11 @@ Public Class SpreadsheetTests
         Assert.Equal({"1:1=name", "1:2=qty", "2:1=a", "2:2=1234", "3:1=b", "3:2=abc", "4:1=c", "4:2=0", "5:1=d", "5:2=3.5"}, Cells(book.Element(ns + "Worksheet")))
         Assert.Equal({"String", "String", "String", "Number", "String", "String", "String", "Number", "String", "Number"},
                      book.Descendants(ns + "Data").Select(Function(d) CStr(d.Attribute(ns + "Type"))))
+
+        ' A single column is converted alone.
+        path = Workbook(WorkSheet("Sheet1", Row(1, Cell(1, "qty")), Row(2, Cell(1, "1,234"))))
+        Assert.True(xl.轉換Excel為可計算(path, msg), msg)
+        Assert.Equal({"1:1=qty", "2:1=1234"}, Cells(Sheet(path, "Sheet1")))
     End Sub
 
     <Fact>
@@ -219,6 +232,8 @@ Public Class SpreadsheetTests
         xl.ExcelToHtml(path, msg)
         Assert.Null(msg)
         Assert.Equal("a" & vbTab & "b" & vbCrLf & "1" & vbTab & "2" & vbCrLf, Windows.Forms.Clipboard.GetText())
+        xl.ExcelToHtml(Workbook(WorkSheet("Sheet1", Row(1, Cell(1, "a")), Row(2, Cell(1, "1")))), msg)
+        Assert.Equal("a" & vbCrLf & "1" & vbCrLf, Windows.Forms.Clipboard.GetText())
     End Sub
 
     ' Jobs 16 and 19: MsExcel's Jet reads and writes through the OLE DB stand-in.

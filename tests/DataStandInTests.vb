@@ -9,15 +9,18 @@ Public Class OleDbTests
     Public Sub SqlServerThroughSqlOleDb()
         Dim db As New oleDbAccess
         db.subOpenConn("Provider=SQLOLEDB;" & SqlAccessTests.ConnStr)
-        db.execSQLCmd("CREATE TABLE " & table & " (name NVARCHAR(20), qty INT)")
+        Assert.True(db.execSQLCmd("CREATE TABLE " & table & " (name NVARCHAR(20), qty INT)"))
         ' The ? inside quotes is text; the one outside takes the parameter.
         db.execSQLCmd("INSERT INTO " & table & " VALUES ('a?', ?)", New Hashtable From {{"qty", 12}})
         db.execSQLCmd("INSERT INTO " & table & " (name) VALUES ('b')")
+        ' The keys in sorted order take the markers in turn.
+        db.execSQLCmd("INSERT INTO " & table & " SELECT ?, ? WHERE ? = 'x'", New Hashtable From {{"@a", "c"}, {"@b", 5}, {"@c", "x"}})
+        Assert.Equal("c", db.getScaler("SELECT name FROM " & table & " WHERE qty = 5"))
         Dim dt As New DataTable
         dt.Columns.Add("name")
         dt.Rows.Add("kept")
         db.getDataTable(dt, "SELECT name FROM " & table & " ORDER BY qty")
-        Assert.Equal({"kept", "b", "a?"}, dt.Rows.Cast(Of DataRow).Select(Function(r) r(0)))
+        Assert.Equal({"kept", "b", "c", "a?"}, dt.Rows.Cast(Of DataRow).Select(Function(r) r(0)))
         Assert.Equal({GetType(String), GetType(Integer)}, db.getDataTable("SELECT * FROM " & table).Columns.Cast(Of DataColumn).Select(Function(c) c.DataType))
 
         Assert.True(db.getDataReader("SELECT qty FROM " & table & " WHERE name = 'a?'"))
@@ -35,6 +38,12 @@ Public Class OleDbTests
         Assert.Null(db.getScaler("SELECT qty FROM " & table & " WHERE name = 'none'"))
         db.subCloseConn()
         Assert.Equal(ConnectionState.Closed, db.conn.State)
+
+        ' A connection string set directly opens on demand.
+        Dim direct As New oleDbAccess
+        direct.conn.ConnectionString = "Provider=SQLOLEDB;" & SqlAccessTests.ConnStr
+        Assert.Equal(3, direct.getDataTable("SELECT * FROM " & table).Rows.Count)
+        direct.subCloseConn()
     End Sub
 End Class
 
@@ -43,7 +52,7 @@ Public Class OracleTests
     Public Sub QueryAndChange()
         Dim db As New oracleAccess
         db.subOpenConn("Data Source=" & Path.GetTempFileName() & ";User ID=scott;Password=tiger")
-        db.execSQLCmd("CREATE TABLE t (name VARCHAR2(20), qty NUMBER)")
+        Assert.True(db.execSQLCmd("CREATE TABLE t (name VARCHAR2(20), qty NUMBER)"))
         db.execSQLCmd("INSERT INTO t VALUES ('茶', 12)")
         db.execSQLCmd("INSERT INTO t VALUES ('咖啡', NULL)")
         OdbcTests.ReadTable(db)
@@ -65,17 +74,18 @@ Public Class SelectSqlTests
 
     <Fact>
     Public Sub CopyRowsIntoTheLocalTable()
-        web.RunSQL("CREATE TABLE " & table & " (name NVARCHAR(20), qty FLOAT, sold DATETIME)", url)
-        web.RunSQL("INSERT INTO " & table & " VALUES ('茶', 1.5, '2024-03-05 10:30:00'), ('O''Neil', NULL, NULL)", url)
+        web.RunSQL("CREATE TABLE " & table & " (name NVARCHAR(20), qty FLOAT, sold DATETIME, paid BIT)", url)
+        web.RunSQL("INSERT INTO " & table & " VALUES ('茶', 1.5, '2024-03-05 10:30:00', 1), ('O''Neil', NULL, NULL, NULL)", url)
         Dim strConn As String = "Provider=SQLOLEDB;" & SqlAccessTests.ConnStr
         Dim db As New sqlAccess
         db.subOpenConn(SqlAccessTests.ConnStr)
         For Each blnCT As Boolean In {True, False}
             Assert.Equal("OK", web.SelectSQL("SELECT * FROM " & table, 20, blnCT, strConn, url))
-            ' SelectSQL writes the date as '2024/03/05'; it reads back as that date.
-            Dim dt As DataTable = db.getDataTable("SELECT name, qty, sold FROM getTable ORDER BY name")
-            Assert.Equal({"O'Neil", DBNull.Value, DBNull.Value, "茶", 1.5, New DateTime(2024, 3, 5)}, dt.Rows.Cast(Of DataRow).SelectMany(Function(r) r.ItemArray))
-            Assert.Equal({GetType(String), GetType(Double), GetType(DateTime)}, dt.Columns.Cast(Of DataColumn).Select(Function(c) c.DataType))
+            ' SelectSQL writes the date as '2024/03/05 10:30:00.000'; it reads back as that time. A
+            ' Boolean is kept as its text.
+            Dim dt As DataTable = db.getDataTable("SELECT name, qty, sold, paid FROM getTable ORDER BY name")
+            Assert.Equal({"O'Neil", DBNull.Value, DBNull.Value, DBNull.Value, "茶", 1.5, New DateTime(2024, 3, 5, 10, 30, 0), "True"}, dt.Rows.Cast(Of DataRow).SelectMany(Function(r) r.ItemArray))
+            Assert.Equal({GetType(String), GetType(Double), GetType(DateTime), GetType(String)}, dt.Columns.Cast(Of DataColumn).Select(Function(c) c.DataType))
         Next
         Assert.Contains("no_such_table", web.SelectSQL("SELECT * FROM no_such_table", strConn:=strConn, strWs:=url))
     End Sub

@@ -71,10 +71,9 @@ Public Class FileTests
 End Class
 
 Public Class MailTests
-    Private Shared ReadOnly maildir As String = Path.Combine(Environment.GetEnvironmentVariable("MAIL_DIR"), "new")
-
     ''' <summary>Waits for the message whose subject is given, and returns its text.</summary>
-    Private Shared Function Received(ByVal marker As String) As String
+    Private Shared Function Received(ByVal marker As String, Optional ByVal dir As String = "MAIL_DIR") As String
+        Dim maildir As String = Path.Combine(Environment.GetEnvironmentVariable(dir), "new")
         For i As Integer = 1 To 50
             If Directory.Exists(maildir) Then
                 For Each f As String In Directory.GetFiles(maildir)
@@ -115,5 +114,14 @@ Public Class MailTests
         mail.setSmtp("127.0.0.1")
         mail.subMailTo("", "a@mail.example", marker, "body")
         Assert.Matches("(?m)^From: ""?Sender""? <sender@mail.example>", Received(marker))
+    End Sub
+
+    <Fact>
+    Public Sub PlainSendGoesToTheGivenPort()
+        Dim marker As String = Guid.NewGuid().ToString("N")
+        Dim mail As New Smtp
+        mail.setSmtp("127.0.0.1", intPort:=CInt(Environment.GetEnvironmentVariable("MAIL_PORT2")))
+        mail.subMailTo("", "a@mail.example", marker, "body")
+        Received(marker, "MAIL_DIR2")
     End Sub
 End Class

@@ -60,13 +60,21 @@ Public Class SqlAccessTests
     Public Sub StoredProcedures()
         db.execSQLCmd("CREATE PROCEDURE " & table & "_add @name NVARCHAR(20) AS INSERT INTO " & table & " (name, qty) VALUES (@name, 7)")
         db.execSQLCmd("CREATE PROCEDURE " & table & "_get AS SELECT name FROM " & table & " WHERE qty = 7")
-        db.execStoredProcedure(table & "_add", New Hashtable From {{"@name", "水"}})
+        Assert.Equal(1, db.execStoredProcedure(table & "_add", New Hashtable From {{"@name", "水"}}))
         Assert.Equal("水", db.getSpDt(table & "_get").Rows(0)(0))
         ' A text command after the procedures still runs as text.
         Assert.Equal(1, db.execSQLCmd("DELETE FROM " & table & " WHERE qty = 7"))
         Assert.Equal(0, db.getSpDt(table & "_get").Rows.Count)
         Assert.True(db.getDataReader("SELECT name FROM " & table))
         db.subCloseDataReader()
+    End Sub
+
+    <Fact>
+    Public Sub ConnectionStringSetDirectlyOpensOnDemand()
+        Dim direct As New sqlAccess
+        direct.conn.ConnectionString = ConnStr
+        Assert.Equal(1, direct.execSQLCmd("UPDATE " & table & " SET qty = 13 WHERE name = @n", New Hashtable From {{"@n", "茶"}}))
+        direct.subCloseConn()
     End Sub
 
     <Fact>

@@ -77,7 +77,7 @@ Public Class ShowWeb
 					strColumn(strColumn.Length - 1) = strData.Replace("ColName", oColumn.ColumnName.Replace("]", "]]"))
 					strType = oColumn.DataType.Name
 					Select Case strType
-						Case "String"
+						Case "String", "Boolean", "Guid"
 						Case "DateTime"
 							strColumn(strColumn.Length - 1) = strColumn(strColumn.Length - 1).Replace("[varchar](" & intLen.ToString & ")", "[DateTime]")
 						Case Else
@@ -96,7 +96,9 @@ Public Class ShowWeb
                     If oRow.IsNull(oColumn) Then
                         hsColVal.Add(oColumn.ColumnName, "NULL")
                     ElseIf oColumn.DataType.Name = "DateTime" Then
-                        hsColVal.Add(oColumn.ColumnName, "'" & CDate(oRow(oColumn)).ToString("yyyy/MM/dd") & "'")
+                        hsColVal.Add(oColumn.ColumnName, "'" & CDate(oRow(oColumn)).ToString("yyyy/MM/dd HH:mm:ss.fff", System.Globalization.CultureInfo.InvariantCulture) & "'")
+                    ElseIf oColumn.DataType.Name = "Guid" Then
+                        hsColVal.Add(oColumn.ColumnName, "'" & oRow(oColumn).ToString() & "'")
                     Else
                         hsColVal.Add(oColumn.ColumnName, "'" & CStr(oRow(oColumn)).Replace("'", "''") & "'")
                     End If
@@ -110,8 +112,11 @@ Public Class ShowWeb
 			Else
 				oADO.subOpenConn(strConn)
 			End If
-			oADO.execSQLCmd(strBuilder.ToString, Nothing)
-			oADO.subCloseConn()
+			Try
+				oADO.execSQLCmd(strBuilder.ToString, Nothing)
+			Finally
+				oADO.subCloseConn()
+			End Try
 		Catch ex As Exception
 			SelectSQL = ex.Message
 		End Try

@@ -112,7 +112,7 @@ Public Class ExcelIO
                 For Each dc In dt.Columns
                     i += 1
                     cell = xls.Cells(r, i)
-                    cell.Formula = "@"
+                    cell.NumberFormat = "@"
                     cell.Value = dc.ColumnName
                 Next
                 '------
@@ -125,7 +125,7 @@ Public Class ExcelIO
                     For Each dc In dt.Columns
                         i += 1
                         cell = xls.Cells(r, i)
-                        cell.Formula = "@"
+                        cell.NumberFormat = "@"
                         If dr.IsNull(dc) Then
                             cell.Value = ""
                         Else

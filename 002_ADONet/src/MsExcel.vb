@@ -32,7 +32,7 @@ Public Class MsExcel
                     If row2.IsNull(col2) Then
                         strBuffer.Append(vbTab)
                     Else
-                        strBuffer.Append(row2(col2) & vbTab)
+                        strBuffer.Append(PasteText(row2(col2)) & vbTab)
                     End If
                 Next
                 strBuffer.AppendLine()
@@ -236,7 +236,7 @@ Public Class MsExcel
                     If row.IsNull(col) Then
                         strBuffer.Append(vbTab)
                     Else
-                        strBuffer.Append(row(col) & vbTab)
+                        strBuffer.Append(PasteText(row(col)) & vbTab)
                     End If
                 Next
                 strBuffer.AppendLine()
@@ -577,6 +577,7 @@ Public Class MsExcel
         Catch ex As Exception
 
             strMsg = ex.Message
+            If Not dhExcel Is Nothing Then dhExcel.subCloseConn()
 
         End Try
 
@@ -612,10 +613,11 @@ Public Class MsExcel
 
                 r = sheet.Cells(1, 1)
 
+                ' With B1 or A2 empty the block ends at A1, where End would run to the sheet edge.
                 '最右一列
-                intLCol = r.End(Excel.XlDirection.xlToRight).Column
+                intLCol = If(sheet.Cells(1, 2).Value Is Nothing, 1, r.End(Excel.XlDirection.xlToRight).Column)
                 '最後一行
-                intLRow = r.End(Excel.XlDirection.xlDown).Row
+                intLRow = If(sheet.Cells(2, 1).Value Is Nothing, 1, r.End(Excel.XlDirection.xlDown).Row)
 
                 For intFCol = 1 To intLCol
                     r = sheet.Cells(1, intFCol)
@@ -699,13 +701,13 @@ Public Class MsExcel
         Try
 
             ' End stops at the first blank cell, so the range is the block before the first gap in
-            ' row 1 and column A. If B1 is empty, End jumps to the next filled cell or the sheet
-            ' edge instead.
+            ' row 1 and column A. With B1 or A2 empty the block ends at A1, where End would run to
+            ' the sheet edge.
             r = sheet.Cells(1, 1)
             'Get column
-            intLastCol = r.End(Excel.XlDirection.xlToRight).Column
+            intLastCol = If(sheet.Cells(1, 2).Value Is Nothing, 1, r.End(Excel.XlDirection.xlToRight).Column)
             'Get row
-            intLastRow = r.End(Excel.XlDirection.xlDown).Row
+            intLastRow = If(sheet.Cells(2, 1).Value Is Nothing, 1, r.End(Excel.XlDirection.xlDown).Row)
 
             '增加暫時的工作表
             sheet = book.Worksheets.Add
@@ -738,7 +740,8 @@ Public Class MsExcel
 
         End Try
 
-        book.Save()
+        ' Only a finished conversion is saved; after a failure the file stays as it was.
+        If 轉換Excel為可計算 Then book.Save()
         System.Runtime.InteropServices.Marshal.ReleaseComObject(sheet)
         sheet = Nothing
         book.Close(False)
@@ -777,11 +780,12 @@ Public Class MsExcel
         Try
 
             '找到要複製的範圍
+            ' With B1 or A2 empty the block ends at A1, where End would run to the sheet edge.
             r = sheet.Cells(1, 1)
             'Get column
-            intLastCol = r.End(Excel.XlDirection.xlToRight).Column
+            intLastCol = If(sheet.Cells(1, 2).Value Is Nothing, 1, r.End(Excel.XlDirection.xlToRight).Column)
             'Get row
-            intLastRow = r.End(Excel.XlDirection.xlDown).Row
+            intLastRow = If(sheet.Cells(2, 1).Value Is Nothing, 1, r.End(Excel.XlDirection.xlDown).Row)
 
             '將工作範圍複製到剪貼簿
             r = sheet.Range(sheet.Cells(1, 1), sheet.Cells(intLastRow, intLastCol))
@@ -810,5 +814,14 @@ Public Class MsExcel
 
     End Function
 
+    ''' <summary>
+    ''' A value as one cell of the pasted text: one that holds a tab, a line break or a quote is put
+    ''' in quotes with its quotes doubled, which Excel reads back as a single cell.
+    ''' </summary>
+    Private Shared Function PasteText(ByVal value As Object) As String
+        Dim strValue As String = value
+        If strValue.IndexOfAny(New Char() {ControlChars.Tab, ControlChars.Cr, ControlChars.Lf, """"c}) < 0 Then Return strValue
+        Return """" & strValue.Replace("""", """""") & """"
+    End Function
 
 End Class

@@ -17,16 +17,15 @@ Public Class Smtp
         ' Each call builds a new client, so settings from an earlier call do not carry over.
         SmtpServer = New SmtpClient
         SmtpServer.Host = strSmptServer
+        SmtpServer.Port = intPort
         ' A Nothing string compares equal to "" here, so an empty user name also skips the
         ' credentials.
         If strUserName <> Nothing Then
             SmtpServer.UseDefaultCredentials = False
             SmtpServer.Credentials = New Net.NetworkCredential(strUserName, strPassword)
-            ' SSL and the port are set only when a user name is given and SSL is asked for;
-            ' otherwise the client keeps its default port of 25.
+            ' SSL is set only when a user name is given and SSL is asked for.
             If blnSsl = True Then
                 SmtpServer.EnableSsl = blnSsl
-                SmtpServer.Port = intPort
             End If
         End If
         SmtpServer.DeliveryMethod = System.Net.Mail.SmtpDeliveryMethod.Network
@@ -63,9 +62,12 @@ Public Class Smtp
         If System.IO.File.Exists(strFile) Then
             Dim myAttachment As New Net.Mail.Attachment(strFile, "application/octet-stream")
             mailSender.Attachments.Add(myAttachment)
-            SmtpServer.Send(mailSender)
-            ' The attachment is disposed only after Send, which releases the file.
-            myAttachment.Dispose()
+            Try
+                SmtpServer.Send(mailSender)
+            Finally
+                ' The attachment is disposed after Send, even one that failed, which releases the file.
+                myAttachment.Dispose()
+            End Try
         Else
             SmtpServer.Send(mailSender)
         End If

@@ -23,8 +23,7 @@ Public Class sqlAccess
             subCloseConn()
             conn.ConnectionString = strConn
             conn.Open()
-            ' The command is bound only here; opening the connection in the other methods does not
-            ' bind it.
+            ' The command is bound here, and again by each method that opens the connection on demand.
             cmd.Connection = conn
         Catch ex As Exception
             Throw ex
@@ -84,8 +83,8 @@ Public Class sqlAccess
     '#####################################################################
     Public Sub subCloseDataReader()
         Try
-            ' dr is Nothing until getDataReader has run, so calling this first raises.
-            If Not dr.IsClosed Then
+            ' dr is Nothing until getDataReader has made a reader; then there is nothing to close.
+            If Not dr Is Nothing AndAlso Not dr.IsClosed Then
                 dr.Close()
             End If
         Catch ex As Exception
@@ -111,6 +110,7 @@ Public Class sqlAccess
             If conn.State = ConnectionState.Closed Then
                 If conn.ConnectionString <> "" Then conn.Open()
             End If
+            cmd.Connection = conn
             With cmd
                 .CommandText = strCmd
                 .CommandType = CommandType.Text
@@ -152,6 +152,7 @@ Public Class sqlAccess
             If conn.State = ConnectionState.Closed Then
                 If conn.ConnectionString <> "" Then conn.Open()
             End If
+            cmd.Connection = conn
             With cmd
                 .CommandText = strCmd
                 .CommandType = CommandType.Text
@@ -187,6 +188,7 @@ Public Class sqlAccess
             If conn.State = ConnectionState.Closed Then
                 If conn.ConnectionString <> "" Then conn.Open()
             End If
+            cmd.Connection = conn
             With cmd
                 .CommandText = strSpName
                 ' This leaves the shared command set to StoredProcedure; every method in this
@@ -224,6 +226,7 @@ Public Class sqlAccess
                 ' and leaves it open.
                 If conn.ConnectionString <> "" Then conn.Open()
             End If
+            cmd.Connection = conn
             With cmd
                 .CommandText = strCmd
                 .CommandType = CommandType.Text
@@ -261,6 +264,7 @@ Public Class sqlAccess
             If conn.State = ConnectionState.Closed Then
                 If conn.ConnectionString <> "" Then conn.Open()
             End If
+            cmd.Connection = conn
             With cmd
                 .CommandText = strCmd
                 .CommandType = CommandType.Text
@@ -293,6 +297,7 @@ Public Class sqlAccess
             ' Both conditions must hold before Open runs, and the connection stays open after the
             ' call.
             If conn.State = ConnectionState.Closed Then If conn.ConnectionString <> "" Then conn.Open()
+            cmd.Connection = conn
 
             With cmd
                 .CommandText = strSpName
@@ -306,7 +311,7 @@ Public Class sqlAccess
                 End If
             End With
             ' 執行
-            cmd.ExecuteNonQuery()
+            Return cmd.ExecuteNonQuery()
         Catch ex As Exception
             Throw ex
         End Try

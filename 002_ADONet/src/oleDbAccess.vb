@@ -23,8 +23,7 @@ Public Class oleDbAccess
             subCloseConn()
             conn.ConnectionString = strConn
             conn.Open()
-            ' The command is bound only here; opening the connection elsewhere in this class does
-            ' not bind it.
+            ' The command is bound here, and again by each method that opens the connection on demand.
             cmd.Connection = conn
         Catch ex As Exception
             Throw ex
@@ -81,8 +80,8 @@ Public Class oleDbAccess
     Public Sub subCloseDataReader()
         Try
 
-            ' dr is Nothing until getDataReader has run, so calling this first raises.
-            If Not dr.IsClosed Then dr.Close()
+            ' dr is Nothing until getDataReader has made a reader; then there is nothing to close.
+            If Not dr Is Nothing AndAlso Not dr.IsClosed Then dr.Close()
 
         Catch ex As Exception
             Throw ex
@@ -107,6 +106,7 @@ Public Class oleDbAccess
             If conn.State = ConnectionState.Closed Then
                 If conn.ConnectionString <> "" Then conn.Open()
             End If
+            cmd.Connection = conn
             cmd.CommandText = strCmd
             da.SelectCommand = cmd
             da.Fill(dtReturn)
@@ -131,6 +131,7 @@ Public Class oleDbAccess
             If conn.State = ConnectionState.Closed Then
                 If conn.ConnectionString <> "" Then conn.Open()
             End If
+            cmd.Connection = conn
             cmd.CommandText = strCmd
             da.SelectCommand = cmd
             da.Fill(dtReturn)
@@ -153,6 +154,7 @@ Public Class oleDbAccess
             ' Both conditions must hold before Open runs; a connection in any state other than
             ' Closed is used as it is.
             If conn.State = ConnectionState.Closed Then If conn.ConnectionString <> "" Then conn.Open()
+            cmd.Connection = conn
             cmd.CommandText = strCmd
             Dim obj As Object = cmd.ExecuteScalar
             Return obj
@@ -180,9 +182,11 @@ Public Class oleDbAccess
                 cmd.Parameters.Clear()
                 If Not htValue Is Nothing Then
                     ' OLE DB binds text parameters to ? markers by position, not by name, and a
-                    ' Hashtable keeps no insertion order, so the key names do not decide which
-                    ' marker gets which value.
-                    For Each key As String In htValue.Keys
+                    ' Hashtable keeps no insertion order, so the keys are taken in sorted order:
+                    ' the first key in ordinal order gets the first marker, for example "@a", "@b", "@c".
+                    Dim keys As New ArrayList(htValue.Keys)
+                    keys.Sort(StringComparer.Ordinal)
+                    For Each key As String In keys
                         .Parameters.AddWithValue(key, htValue(key))
                     Next
                 End If
@@ -190,7 +194,9 @@ Public Class oleDbAccess
             ' The connection is opened only after the parameters are set, and it stays open
             ' afterwards.
             If conn.State = ConnectionState.Closed Then If conn.ConnectionString <> "" Then conn.Open()
+            cmd.Connection = conn
             cmd.ExecuteNonQuery()
+            Return True
         Catch ex As Exception
             Throw ex
         End Try

@@ -84,8 +84,8 @@ Public Class oracleAccess
     '#####################################################################
     Public Sub subCloseDataReader()
         Try
-            ' dr is Nothing until getDataReader has run, so calling this first raises.
-            If Not dr.IsClosed Then
+            ' dr is Nothing until getDataReader has made a reader; then there is nothing to close.
+            If Not dr Is Nothing AndAlso Not dr.IsClosed Then
                 dr.Close()
             End If
         Catch ex As Exception
@@ -172,6 +172,7 @@ Public Class oracleAccess
         Try
             cmd.CommandText = strCmd
             cmd.ExecuteNonQuery()
+            Return True
         Catch ex As Exception
             Throw ex
         End Try

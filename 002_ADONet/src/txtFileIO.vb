@@ -22,7 +22,8 @@ Public Class txtFileIO
         Process1.StartInfo.RedirectStandardOutput = False
 
         Process1.Start()
-
+        Process1.Dispose()
+        Return True
     End Function
 
     Public Function WriteTextFile(ByVal strPath As String, ByVal strText As String, Optional ByVal blnOpen As Boolean = False) As Boolean
@@ -33,7 +34,7 @@ Public Class txtFileIO
         sw.Close()
         '開啟檔案
         If blnOpen Then ExecuteFile(strPath)
-
+        Return True
 
     End Function
 
@@ -104,7 +105,7 @@ Public Class txtFileIO
         For Each dr As DataRow In dt.Rows
             ls_pre_path = ""
             For Each dc In dt.Columns
-                ls_value = dr(dc.ColumnName)
+                If dr.IsNull(dc) Then ls_value = "" Else ls_value = dr(dc.ColumnName)
                 ' Column values are joined with no separator between them.
                 ls_pre_path += ls_value
             Next
@@ -152,7 +153,7 @@ Public Class txtFileIO
         strs = ""
         For Each dr As DataRow In dt.Rows 
             For Each dc In dt.Columns
-                ls_pre_path = dr(dc.ColumnName)
+                If dr.IsNull(dc) Then ls_pre_path = "" Else ls_pre_path = dr(dc.ColumnName)
 
                 ' Commas inside a cell become full-width commas so the cell is not split into
                 ' extra columns.

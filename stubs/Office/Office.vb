@@ -2,7 +2,7 @@
 ' had here. It keeps each sheet's cells in memory and saves a workbook as an Excel 2003 XML
 ' spreadsheet. Only the members that ADO_Net calls are here; formats, comments, filters, windows,
 ' AutoFit and selection are kept or ignored. A formula set through FormulaR1C1 is computed once for
-' each cell (IF, ISERR, VALUE and R1C1 references); one set through Value or Formula is kept as text.
+' each cell (IF, ISERR, VALUE and R1C1 references); one set through Value is kept as text.
 Imports System.IO
 Imports System.Xml
 Imports System.Windows.Forms
@@ -260,18 +260,37 @@ Namespace Microsoft.Office.Interop.Excel
             End If
         End Sub
 
-        ''' <summary>Writes the clipboard's text, rows by line and cells by tab, from the selected cell.</summary>
+        ''' <summary>
+        ''' Writes the clipboard's text, rows by line and cells by tab, from the selected cell. A cell
+        ''' that starts with a quote runs to the closing quote, tabs and line breaks included, and a
+        ''' doubled quote in it is one quote.
+        ''' </summary>
         Public Sub Paste(Optional ByVal Destination As Object = Nothing, Optional ByVal Link As Object = Nothing)
             Dim target As Range = If(TypeOf Destination Is Range, CType(Destination, Range), Selection)
             If target Is Nothing Then target = NewRange(1, 1, 1, 1, RangeKind.Cells)
-            Dim lines As String() = Clipboard.GetText().Replace(vbCrLf, vbLf).Split(CChar(vbLf))
-            For i As Integer = 0 To lines.Length - 1
-                If i = lines.Length - 1 AndAlso lines(i) = "" Then Exit For
-                Dim cells As String() = lines(i).Split(CChar(vbTab))
-                For j As Integer = 0 To cells.Length - 1
-                    SetValue(target.Row + i, target.Column + j, cells(j))
-                Next
-            Next
+            Dim strClip As String = Clipboard.GetText().Replace(vbCrLf, vbLf)
+            Dim pos As Integer = 0, r As Integer = 0, c As Integer = 0
+            Do While pos < strClip.Length
+                Dim cell As New Text.StringBuilder
+                If strClip(pos) = """"c Then
+                    pos += 1
+                    Do While pos < strClip.Length
+                        If strClip(pos) = """"c Then
+                            pos += 1
+                            If pos = strClip.Length OrElse strClip(pos) <> """"c Then Exit Do
+                        End If
+                        cell.Append(strClip(pos))
+                        pos += 1
+                    Loop
+                End If
+                Do While pos < strClip.Length AndAlso strClip(pos) <> ControlChars.Tab AndAlso strClip(pos) <> ControlChars.Lf
+                    cell.Append(strClip(pos))
+                    pos += 1
+                Loop
+                SetValue(target.Row + r, target.Column + c, cell.ToString())
+                If pos < strClip.Length AndAlso strClip(pos) = ControlChars.Tab Then c += 1 Else r += 1 : c = 0
+                pos += 1
+            Loop
         End Sub
 
         Public Sub Delete()
@@ -635,15 +654,6 @@ Namespace Microsoft.Office.Interop.Owc11
                        ByVal kind As Excel.RangeKind)
             MyBase.New(parent, r1, c1, r2, c2, kind)
         End Sub
-
-        Public Property Formula() As Object
-            Get
-                Return Value
-            End Get
-            Set(ByVal v As Object)
-                Value = v
-            End Set
-        End Property
     End Class
 
 End Namespace

@@ -292,7 +292,7 @@ Module Program
             Dim row(reader.FieldCount - 1) As Object
             For i As Integer = 0 To row.Length - 1
                 If reader.GetFieldType(i) Is GetType(DateTime) AndAlso Not reader.IsDBNull(i) Then
-                    ' SQLite keeps a date as the text it was given ('2024/03/05'): read it as SQL Server reads a date literal.
+                    ' SQLite keeps a date as the text it was given ('2024/03/05 10:30:00.000'): read it as SQL Server reads a date literal.
                     row(i) = DateTime.Parse(reader.GetString(i), Globalization.CultureInfo.InvariantCulture)
                 Else
                     row(i) = reader.GetValue(i)
