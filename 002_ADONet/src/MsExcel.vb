@@ -20,19 +20,19 @@ Public Class MsExcel
             Dim r As Microsoft.Office.Interop.Excel.Range
             Dim intCol, intRow As Integer
 
-            Dim col2 As New DataColumn
-            Dim row2 As DataRow
+            Dim col As New DataColumn
+            Dim row As DataRow
             Dim strDataType As String
 
             intRow = intStRow
             Dim strBuffer As New System.Text.StringBuilder '提升連接字串的性能，減少記憶體耗用！
 
-            For Each row2 In dt.Rows
-                For Each col2 In dt.Columns
-                    If row2.IsNull(col2) Then
+            For Each row In dt.Rows
+                For Each col In dt.Columns
+                    If row.IsNull(col) Then
                         strBuffer.Append(vbTab)
                     Else
-                        strBuffer.Append(PasteText(row2(col2)) & vbTab)
+                        strBuffer.Append(PasteText(row(col)) & vbTab)
                     End If
                 Next
                 strBuffer.AppendLine()
@@ -56,22 +56,22 @@ Public Class MsExcel
 
             ' Column formats are set before the paste so pasted text is read under them. "@" keeps
             ' string values as text, for example leading zeros.
-            For Each col2 In dt.Columns
+            For Each col In dt.Columns
                 intCol = intCol + 1
 
                 r = sheet.Cells(intRow, intCol)
-                r.Value = col2.ColumnName
+                r.Value = col.ColumnName
 
                 ' A caption that differs from the column name is kept as a hidden cell note on the
                 ' header.
-                If col2.Caption <> col2.ColumnName Then
+                If col.Caption <> col.ColumnName Then
                     r.AddComment()
                     r.Comment.Visible = False
-                    r.Comment.Text(col2.Caption)
+                    r.Comment.Text(col.Caption)
                 End If
 
                 '設定儲存格的資料型態
-                strDataType = col2.DataType.ToString
+                strDataType = col.DataType.ToString
 
 
                 Select Case strDataType
