@@ -563,7 +563,7 @@ Public Class MsExcel
 
             dhExcel = New oleDbAccess
 
-            dhExcel.subOpenConn((strConn))
+            dhExcel.subOpenConn(strConn)
 
             '在相同的數據庫連接中執行循環查詢所有的工作表
             For Each dtTemp In dsTemp.Tables
