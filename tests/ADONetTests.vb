@@ -1,5 +1,5 @@
-' Jobs 7, 8, 11, 12, 14, 17 and 18: scripts, settings, text and CSV files, string rotation and
-' the spreadsheet export and read through the Office stand-in.
+' Scripts, settings, text and CSV files, string rotation and the spreadsheet export and read
+' through the Office stand-in.
 Public Class ScriptTests
     Private ReadOnly sc As New getScript
 
@@ -186,7 +186,7 @@ Public Class SpreadsheetTests
         Assert.False(xl.getSheetName(path & ".missing", strSheet, msg))
     End Sub
 
-    ' Jobs 15, 20 and 21: MsExcel through Excel's stand-in, ending in the COM release stand-in.
+    ' MsExcel through Excel's stand-in, ending in the COM release stand-in.
     <Fact>
     Public Sub WorkbookExportThroughExcel()
         Dim path As String = IO.Path.GetTempFileName()
@@ -236,7 +236,7 @@ Public Class SpreadsheetTests
         Assert.Equal("a" & vbCrLf & "1" & vbCrLf, Windows.Forms.Clipboard.GetText())
     End Sub
 
-    ' Jobs 16 and 19: MsExcel's Jet reads and writes through the OLE DB stand-in.
+    ' MsExcel's Jet reads and writes through the OLE DB stand-in.
     <Fact>
     Public Sub ReadEachSheetThroughJet()
         Dim path As String = Workbook(WorkSheet("Sheet1", Row(1, Cell(1, "品名"), Cell(2, "數量")), Row(2, Cell(1, "茶"), Cell(2, "12")), Row(3, Cell(1, "咖啡"), Cell(2, "3"))),

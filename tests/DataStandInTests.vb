@@ -1,4 +1,4 @@
-' Jobs 5, 6 and 25: oleDbAccess and oracleAccess through their stand-ins (stubs/OleDb,
+' oleDbAccess and oracleAccess through their stand-ins (stubs/OleDb,
 ' stubs/OracleClient), and ShowWeb.SelectSQL's local table.
 Imports PosCom
 

@@ -1,4 +1,4 @@
-' Jobs 4, 9, 10 and 13: ODBC through unixODBC's SQLite3 driver, the INI stand-in for kernel32,
+' ODBC through unixODBC's SQLite3 driver, the INI stand-in for kernel32,
 ' a text file and mail through the aiosmtpd server that tests/run starts.
 Public Class OdbcTests
     <Fact>

@@ -1,4 +1,4 @@
-' Jobs 22 to 24: ShowWeb as a COM client calls it, against the POS web service stand-in
+' ShowWeb as a COM client calls it, against the POS web service stand-in
 ' (stubs/PosWs) over the SQL Server stand-in, both started by tests/run.
 Imports System.Reflection
 Imports System.Windows.Forms

@@ -1,4 +1,4 @@
-' Jobs 1 to 3: sqlAccess against the SQL Server stand-in that tests/run starts (stubs/sqlserver).
+' sqlAccess against the SQL Server stand-in that tests/run starts (stubs/sqlserver).
 Imports System.Data.SqlClient
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
