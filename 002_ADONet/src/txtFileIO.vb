@@ -89,7 +89,7 @@ Public Class txtFileIO
     End Function
 
     Function outTxtFile(ByRef dt As DataTable, ByVal ls_report_name As String, ByVal ls_path As String, Optional ByVal ls_報表說明 As String = "") As String
-        Dim ls_pre_path As String
+        Dim ls_line As String
         Dim ls_value As String
 
         If ls_path = "" Then Return ""
@@ -103,20 +103,20 @@ Public Class txtFileIO
         Dim sw As StreamWriter = New StreamWriter(ls_path, False, System.Text.Encoding.GetEncoding("Big5"))
         If ls_報表說明 <> "" Then sw.WriteLine(ls_報表說明)
         For Each dr As DataRow In dt.Rows
-            ls_pre_path = ""
+            ls_line = ""
             For Each dc In dt.Columns
                 If dr.IsNull(dc) Then ls_value = "" Else ls_value = dr(dc.ColumnName)
                 ' Column values are joined with no separator between them.
-                ls_pre_path += ls_value
+                ls_line += ls_value
             Next
-            sw.WriteLine(ls_pre_path) 
+            sw.WriteLine(ls_line) 
         Next
         sw.Flush()
         sw.Close()
     End Function
 
     Function outCsvFile(ByRef dt As DataTable, ByVal ls_report_name As String, ByVal ls_path As String, Optional ByVal lb_數字轉文字 As Boolean = False, Optional ByVal ls_報表說明 As String = "") As String
-        Dim ls_pre_path, ls_path_array(), ls_path_pre As String
+        Dim ls_cell, ls_parts(), ls_part As String
         Dim lb_k As Integer
 
         If ls_path = "" Then Return ""
@@ -130,51 +130,51 @@ Public Class txtFileIO
         Dim sw As StreamWriter = New StreamWriter(ls_path, False, System.Text.Encoding.Default)
         If ls_報表說明 <> "" Then sw.WriteLine(ls_報表說明)
         For Each dc In dt.Columns
-            ls_pre_path = dc.ColumnName
-            ls_path_array = Split(ls_pre_path, ",")
+            ls_cell = dc.ColumnName
+            ls_parts = Split(ls_cell, ",")
 
-            If ls_path_array.Length > 1 Then
-                ls_pre_path = "" 
-                For lb_k = 0 To ls_path_array.Length - 1
-                    ls_path_pre = ls_path_array(lb_k)
-                    If lb_k = ls_path_array.Length - 1 Then
-                        ls_pre_path &= ls_path_pre
+            If ls_parts.Length > 1 Then
+                ls_cell = "" 
+                For lb_k = 0 To ls_parts.Length - 1
+                    ls_part = ls_parts(lb_k)
+                    If lb_k = ls_parts.Length - 1 Then
+                        ls_cell &= ls_part
                     Else
-                        ls_pre_path &= ls_path_pre & "，"
+                        ls_cell &= ls_part & "，"
                     End If
 
                 Next
             End If
 
             ' Every header and data line ends with a trailing comma.
-            strs = strs & ls_pre_path & "," 
+            strs = strs & ls_cell & "," 
         Next
         sw.WriteLine(strs) ' 寫入欄位標題 
         strs = ""
         For Each dr As DataRow In dt.Rows 
             For Each dc In dt.Columns
-                If dr.IsNull(dc) Then ls_pre_path = "" Else ls_pre_path = dr(dc.ColumnName)
+                If dr.IsNull(dc) Then ls_cell = "" Else ls_cell = dr(dc.ColumnName)
 
                 ' Commas inside a cell become full-width commas so the cell is not split into
                 ' extra columns.
-                ls_path_array = Split(ls_pre_path, ",")
-                If ls_path_array.Length > 1 Then
-                    ls_pre_path = ""
-                    For lb_k = 0 To ls_path_array.Length - 1
-                        ls_path_pre = ls_path_array(lb_k)
-                        If lb_k = ls_path_array.Length - 1 Then
-                            ls_pre_path &= ls_path_pre
+                ls_parts = Split(ls_cell, ",")
+                If ls_parts.Length > 1 Then
+                    ls_cell = ""
+                    For lb_k = 0 To ls_parts.Length - 1
+                        ls_part = ls_parts(lb_k)
+                        If lb_k = ls_parts.Length - 1 Then
+                            ls_cell &= ls_part
                         Else
-                            ls_pre_path &= ls_path_pre & "，"
+                            ls_cell &= ls_part & "，"
                         End If
 
                     Next
                 End If
 
                 ' A leading apostrophe marks the cell as text, so numbers keep their form.
-                If lb_數字轉文字 Then ls_pre_path = "'" & ls_pre_path
+                If lb_數字轉文字 Then ls_cell = "'" & ls_cell
 
-                strs = strs & ls_pre_path & "," 
+                strs = strs & ls_cell & "," 
             Next
             sw.WriteLine(strs)
             strs = ""  
