@@ -75,12 +75,10 @@ Public Class txtFileIO
         ' The API writes the value into this null-filled buffer and ends it with a null, so only
         ' the text before the first Chr(0) is kept. A missing key returns "NULL", and values
         ' longer than 1023 characters are cut.
-        Dim ls_0 As String = New String(Chr(0), 1024)
-        GetPrivateProfileString(ls_se, ls_key, "NULL", ls_0, 1024, ls_file)
+        Dim ls_buffer As String = New String(Chr(0), 1024)
+        GetPrivateProfileString(ls_se, ls_key, "NULL", ls_buffer, 1024, ls_file)
 
-        Dim ls_ss As String() = ls_0.Split(Chr(0))
-        ls_0 = ls_ss(0)
-        getIniFile = ls_0
+        getIniFile = ls_buffer.Split(Chr(0))(0)
     End Function
 
     Public Function setIniFile(ByVal ls_se As String, ByVal ls_key As String, ByVal ls_val As String, _
