@@ -161,8 +161,7 @@ Public Class odbcAccess
             ' then still reaches ExecuteScalar and raises.
             If cmd.Connection Is Nothing Then Return Nothing
             cmd.CommandText = strCmd
-            Dim obj As Object = cmd.ExecuteScalar
-            Return obj
+            Return cmd.ExecuteScalar
         Catch ex As Exception
             Throw ex
         End Try

@@ -156,8 +156,7 @@ Public Class oleDbAccess
             If conn.State = ConnectionState.Closed Then If conn.ConnectionString <> "" Then conn.Open()
             cmd.Connection = conn
             cmd.CommandText = strCmd
-            Dim obj As Object = cmd.ExecuteScalar
-            Return obj
+            Return cmd.ExecuteScalar
         Catch ex As Exception
             Throw ex
         End Try

@@ -153,8 +153,7 @@ Public Class oracleAccess
             cmd.CommandText = strCmd
             ' Gives the first column of the first row, Nothing when no row comes back, and DBNull
             ' for a null value.
-            Dim obj As Object = cmd.ExecuteScalar
-            Return obj
+            Return cmd.ExecuteScalar
         Catch ex As Exception
             Throw ex
         End Try
