@@ -40,36 +40,36 @@ Public Class Smtp
     '              strFile      : attach files
     '#####################################################################
     Public Sub subMailTo(ByVal strFrom As String, ByVal strTo As String, Optional ByVal strSubject As String = Nothing, Optional ByVal strBody As String = Nothing, Optional ByVal strFile As String = Nothing, Optional ByVal IsBodyHtml As Boolean = True)
-        Dim mailSender As New MailMessage
+        Dim message As New MailMessage
         ' An empty sender falls back to a fixed address, but a sender of Nothing does too, since
         ' it also equals "".
         If strFrom = "" Then strFrom = "Sender<sender@mail.example>"
-        Dim fromList As New MailAddress(strFrom)
-        mailSender.From = fromList
+        Dim fromAddress As New MailAddress(strFrom)
+        message.From = fromAddress
 
         ' Recipients are split on ";" and empty entries are skipped, so "a@x;b@y;" gives two
         ' recipients.
         For Each toSmtp As String In strTo.Split(";"c)
-            If toSmtp <> "" Then mailSender.To.Add(toSmtp)
+            If toSmtp <> "" Then message.To.Add(toSmtp)
         Next
-        mailSender.SubjectEncoding = System.Text.Encoding.GetEncoding("Big5")
-        mailSender.Subject = strSubject
-        mailSender.IsBodyHtml = IsBodyHtml
-        mailSender.BodyEncoding = System.Text.Encoding.GetEncoding("Big5")
-        mailSender.Body = strBody
+        message.SubjectEncoding = System.Text.Encoding.GetEncoding("Big5")
+        message.Subject = strSubject
+        message.IsBodyHtml = IsBodyHtml
+        message.BodyEncoding = System.Text.Encoding.GetEncoding("Big5")
+        message.Body = strBody
         ' File.Exists is False for Nothing, an empty path or a missing file, and then the mail
         ' goes out with no attachment.
         If System.IO.File.Exists(strFile) Then
             Dim myAttachment As New Net.Mail.Attachment(strFile, "application/octet-stream")
-            mailSender.Attachments.Add(myAttachment)
+            message.Attachments.Add(myAttachment)
             Try
-                SmtpServer.Send(mailSender)
+                SmtpServer.Send(message)
             Finally
                 ' The attachment is disposed after Send, even one that failed, which releases the file.
                 myAttachment.Dispose()
             End Try
         Else
-            SmtpServer.Send(mailSender)
+            SmtpServer.Send(message)
         End If
     End Sub
 End Class
