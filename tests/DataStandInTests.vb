@@ -68,25 +68,24 @@ Public Class OracleTests
 End Class
 
 Public Class SelectSqlTests
-    Private Shared ReadOnly url As String = If(Environment.GetEnvironmentVariable("POSWS_URL"), "http://127.0.0.1:18080/PosWs/")
     Private ReadOnly web As New ShowWeb
     Private ReadOnly table As String = "t" & Guid.NewGuid().ToString("N")
 
     <Fact>
     Public Sub CopyRowsIntoTheLocalTable()
-        web.RunSQL("CREATE TABLE " & table & " (name NVARCHAR(20), qty FLOAT, sold DATETIME, paid BIT)", url)
-        web.RunSQL("INSERT INTO " & table & " VALUES ('茶', 1.5, '2024-03-05 10:30:00', 1), ('O''Neil', NULL, NULL, NULL)", url)
+        web.RunSQL("CREATE TABLE " & table & " (name NVARCHAR(20), qty FLOAT, sold DATETIME, paid BIT)", ShowWebTests.Url)
+        web.RunSQL("INSERT INTO " & table & " VALUES ('茶', 1.5, '2024-03-05 10:30:00', 1), ('O''Neil', NULL, NULL, NULL)", ShowWebTests.Url)
         Dim strConn As String = "Provider=SQLOLEDB;" & SqlAccessTests.ConnStr
         Dim db As New sqlAccess
         db.subOpenConn(SqlAccessTests.ConnStr)
         For Each blnCT As Boolean In {True, False}
-            Assert.Equal("OK", web.SelectSQL("SELECT * FROM " & table, 20, blnCT, strConn, url))
+            Assert.Equal("OK", web.SelectSQL("SELECT * FROM " & table, 20, blnCT, strConn, ShowWebTests.Url))
             ' SelectSQL writes the date as '2024/03/05 10:30:00.000'; it reads back as that time. A
             ' Boolean is kept as its text.
             Dim dt As DataTable = db.getDataTable("SELECT name, qty, sold, paid FROM getTable ORDER BY name")
             Assert.Equal({"O'Neil", DBNull.Value, DBNull.Value, DBNull.Value, "茶", 1.5, New DateTime(2024, 3, 5, 10, 30, 0), "True"}, dt.Rows.Cast(Of DataRow).SelectMany(Function(r) r.ItemArray))
             Assert.Equal({GetType(String), GetType(Double), GetType(DateTime), GetType(String)}, dt.Columns.Cast(Of DataColumn).Select(Function(c) c.DataType))
         Next
-        Assert.Contains("no_such_table", web.SelectSQL("SELECT * FROM no_such_table", strConn:=strConn, strWs:=url))
+        Assert.Contains("no_such_table", web.SelectSQL("SELECT * FROM no_such_table", strConn:=strConn, strWs:=ShowWebTests.Url))
     End Sub
 End Class

@@ -5,7 +5,7 @@ Imports System.Windows.Forms
 Imports PosCom
 
 Public Class ShowWebTests
-    Private Shared ReadOnly url As String = If(Environment.GetEnvironmentVariable("POSWS_URL"), "http://127.0.0.1:18080/PosWs/")
+    Friend Shared ReadOnly Url As String = If(Environment.GetEnvironmentVariable("POSWS_URL"), "http://127.0.0.1:18080/PosWs/")
     Private ReadOnly web As New ShowWeb
     Private ReadOnly table As String = "t" & Guid.NewGuid().ToString("N")
 
